@@ -517,7 +517,7 @@ Public Class Audio
 
 		' Setup generator buffers
 		cGenBufReadPtr		= 0
-		_Generator.State	= eGeneratorState.GENERATOR_STATE_RUN
+		_Generator.State	= Generator.GEN_STATE_RUNNING
 		' Fills the first block before the stream starts, so the first callback has samples to
 		' play.
 		If (FrameSize < 4096) Then
@@ -580,7 +580,7 @@ Public Class Audio
 		' Stop all threads
 		retVal = Pa_StopStream(Stream)
 		Pa_CloseStream(Stream)
-		_Generator.State		= eGeneratorState.GENERATOR_STATE_IDLE
+		_Generator.State		= Generator.GEN_STATE_STOPPED
 
 		If (rEvent IsNot Nothing) Then
 			GenThreadAbortRequest	= True

@@ -657,7 +657,7 @@ InnerLoopEnd:
     Private Function DecoderCallback(ByVal objptr As UInteger, _
                                      ByVal user_data As Integer, _
                                      ByVal msg As TCallbackMessage, _
-                                     ByVal param1 As UInteger, _
+                                     ByVal param1 As IntPtr, _
                                      ByVal param2 As UInteger) As Integer
 
         ' Imports samples from the decoder into internal buffer
