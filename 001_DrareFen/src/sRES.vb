@@ -4,13 +4,13 @@
 Public Class sRES
 
     <System.Runtime.InteropServices.DllImport("sRESv1.dll", EntryPoint:="resample_open", ExactSpelling:=True, CharSet:=System.Runtime.InteropServices.CharSet.Ansi, SetLastError:=True, CallingConvention:=System.Runtime.InteropServices.CallingConvention.Cdecl)>
-    Private Shared Function resample_open(ByVal HighQuality As Integer, ByVal MinFactor As Double, ByVal MaxFactor As Double) As UInteger
+    Private Shared Function resample_open(ByVal HighQuality As Integer, ByVal MinFactor As Double, ByVal MaxFactor As Double) As IntPtr
     End Function
     <System.Runtime.InteropServices.DllImport("sRESv1.dll", EntryPoint:="resample_close", ExactSpelling:=True, CharSet:=System.Runtime.InteropServices.CharSet.Ansi, SetLastError:=True, CallingConvention:=System.Runtime.InteropServices.CallingConvention.Cdecl)>
-    Private Shared Sub resample_close(ByVal Handle As UInteger)
+    Private Shared Sub resample_close(ByVal Handle As IntPtr)
     End Sub
     <System.Runtime.InteropServices.DllImport("sRESv1.dll", EntryPoint:="resample_process", ExactSpelling:=True, CharSet:=System.Runtime.InteropServices.CharSet.Ansi, SetLastError:=True, CallingConvention:=System.Runtime.InteropServices.CallingConvention.Cdecl)>
-    Private Shared Function resample_process(ByVal Handle As UInteger, ByVal Factor As Double, ByVal InpBuf() As Single, ByVal InpBufLen As Integer, ByVal LastFlag As Integer, ByRef InpBufUsed As Integer, ByVal OutBuf() As Single, ByVal OutBufLen As Integer) As Integer
+    Private Shared Function resample_process(ByVal Handle As IntPtr, ByVal Factor As Double, ByVal InpBuf() As Single, ByVal InpBufLen As Integer, ByVal LastFlag As Integer, ByRef InpBufUsed As Integer, ByVal OutBuf() As Single, ByVal OutBufLen As Integer) As Integer
     End Function
 
     Public Shared Function Resample(InpBuf() As Single, fromSampleRate As Integer, toSampleRate As Integer) As Single()
@@ -22,7 +22,7 @@ Public Class sRES
         ' Both operands are Integer, but / yields a Double. For example, 44100 to 48000 gives
         ' about 1.0884.
         Dim Factor As Double = toSampleRate / fromSampleRate
-        Dim Handle As UInteger
+        Dim Handle As IntPtr
         Dim InpBufLen As Integer = InpBuf.Length
         Dim InpBufUsed As Integer
         Dim OutBuf() As Single

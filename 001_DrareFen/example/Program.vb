@@ -1,0 +1,16 @@
+' Does the host program's part: starts each part of DrareFen and prints what its jobs return.
+' Usage: DrareFen.Example SEED TRACK PLAYLIST_FOLDER [IR_FILE]
+Module Program
+
+    Function Main(ByVal Args() As String) As Integer
+        If Args.Length < 3 Then
+            Console.WriteLine("usage: DrareFen.Example SEED TRACK PLAYLIST_FOLDER [IR_FILE]")
+            Return 2
+        End If
+        Dim Seed As Integer = CInt(Args(0))
+        Dim Samples() As Single = ListenPart.Run(Seed, Args(1), Args(2))
+        If Samples Is Nothing Then Return 1
+        Return 0
+    End Function
+
+End Module
