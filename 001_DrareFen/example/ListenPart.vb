@@ -1,7 +1,7 @@
 ' Listen: import a track into a raw track file, open it again and play a part of it.
 Module ListenPart
 
-    Function Run(ByVal Seed As Integer, ByVal Track As String, ByVal Playlist As String) As Single()
+    Function Run(ByVal Seed As Integer, ByVal Track As String, ByVal Playlist As String) As Listen
         Dim Player As New Listen
         If Player.Init(Seed) <> 0 Then
             Console.WriteLine("Listen.Init refused the seed")
@@ -24,7 +24,7 @@ Module ListenPart
         Threading.Thread.Sleep(200)
         Console.WriteLine("playing: position {0}, meter {1:F1} dB", Player.PlaybackPosition, Player.PlaybackMeterdB)
         Player.StopPlayback()
-        Return Samples
+        Return Player
     End Function
 
 End Module

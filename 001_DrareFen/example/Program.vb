@@ -8,8 +8,9 @@ Module Program
             Return 2
         End If
         Dim Seed As Integer = CInt(Args(0))
-        Dim Samples() As Single = ListenPart.Run(Seed, Args(1), Args(2))
-        If Samples Is Nothing Then Return 1
+        Dim Player As Listen = ListenPart.Run(Seed, Args(1), Args(2))
+        If Player Is Nothing Then Return 1
+        PlotPart.Run(Player.TrackSamples, Player.TrackSampleRate)
         Return 0
     End Function
 
