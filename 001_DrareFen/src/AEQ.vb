@@ -436,7 +436,7 @@ Public Class AEQ
         ReDim Freq(tFftLenH)
         For t2 = 0 To tFftLenH
             ' Bin spacing is Fs / FftLen; 48000 / 8192 = 5.859375 Hz.
-            Freq(t2) = t2 * Fs / tFftLen
+            Freq(t2) = CDbl(t2) * Fs / tFftLen
         Next t2
 
 
@@ -2301,6 +2301,7 @@ Public Class AEQ
             Params.Target.IsTableChanged = False
         End If
         For t1 = 0 To tPeq.Length - 1
+            dReDim(tPeq(t1).MagndB, _IrCutExtFreqLen)
             If tPeq(t1).IsChanged Then
                 ' Bells with zero gain are neither computed nor summed, so their stale MagndB is
                 ' never read.
@@ -2339,8 +2340,7 @@ Public Class AEQ
 
         'Check if filters should be updated
         If _PostEqMagndB.Length <> _IrCutExtFreqLen Then
-            ' Bell curves are reallocated only when the grid length changes, and then all of them
-            ' are recomputed.
+            ' A new grid length marks every bell for recomputation.
             dReDim(_PostEqMagndB, _IrCutExtFreqLen)
             For t1 = 0 To tPeq.Length - 1
                 dReDim(tPeq(t1).MagndB, _IrCutExtFreqLen)
@@ -2350,6 +2350,7 @@ Public Class AEQ
 
         'Update parametric eq curves
         For t1 = 0 To tPeq.Length - 1
+            dReDim(tPeq(t1).MagndB, _IrCutExtFreqLen)
             If tPeq(t1).IsChanged Then
                 If tPeq(t1).Gain <> 0 Then
                     fdBellMagndB(tPeq(t1).Freq, tPeq(t1).Gain, tPeq(t1).Q, _IrCutExtFreq, tPeq(t1).MagndB, _IrCutExtFreqLen)
@@ -3141,7 +3142,7 @@ Public Class AEQ
 
         'Compute Ext Freq log buffer
         ReDim ExtFreqLogBuf8k(tPos)
-        FreqLog(ExtFreqBuf8k, ExtFreqLogBuf8k, tPos)
+        FreqLog(ExtFreqBuf8k, ExtFreqLogBuf8k, tPos + 1)
 
         'Initialize sine table
         ReDim ExtFreqSineSqrTable8k48(tPos)
@@ -3206,7 +3207,7 @@ Public Class AEQ
 
         'Compute Ext Freq log buffer
         ReDim ExtFreqLogBuf16k(tPos)
-        FreqLog(ExtFreqBuf16k, ExtFreqLogBuf16k, tPos)
+        FreqLog(ExtFreqBuf16k, ExtFreqLogBuf16k, tPos + 1)
 
         'Initialize sine table
         ReDim ExtFreqSineSqrTable16k48(tPos)
@@ -3264,7 +3265,7 @@ Public Class AEQ
 
         'Compute Ext Freq log buffer
         ReDim ExtFreqLogBuf32k(tPos)
-        FreqLog(ExtFreqBuf32k, ExtFreqLogBuf32k, tPos)
+        FreqLog(ExtFreqBuf32k, ExtFreqLogBuf32k, tPos + 1)
 
         'Initialize sine table
         ReDim ExtFreqSineSqrTable32k48(tPos)

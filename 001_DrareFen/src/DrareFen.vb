@@ -349,7 +349,7 @@ End Class
     Public _StartFreq(0) As Double
     Public _StopFreq(0) As Double
     Public _Slope(0) As Double
-    Public _Peq() As PeqParams
+    Public _Peq(-1) As PeqParams
     Private _IsTableChanged As Boolean = True
     Private _Level As Double = 0.0
     Private _Type As Integer = 0
@@ -424,7 +424,7 @@ End Class
             Return _Peq
         End Get
     End Property
-    Public _Peq() As PeqParams
+    Public _Peq(-1) As PeqParams
     Public Sub New()
     End Sub
 
@@ -444,7 +444,7 @@ End Class
 
 ''' <summary>
 ''' Each range edge, FreqL/FreqH and their Auto counterparts, has a matching AeqCorrItem with
-''' Perc 0. _Corr starts as Nothing, while _AutoCorr starts with one default item.
+''' Perc 0. _Corr starts empty, while _AutoCorr starts with one default item.
 ''' </summary>
 <ClassInterface(ClassInterfaceType.None)> Public Class AeqCorrParams
     Implements _AeqCorrParams
@@ -452,7 +452,7 @@ End Class
     Public _FreqH As Double = 8000
     Public _AutoFreqL As Double = 250
     Public _AutoFreqH As Double = 10000
-    Public _Corr() As AeqCorrItem
+    Public _Corr(-1) As AeqCorrItem
     Public _AutoCorr(0) As AeqCorrItem
     Public CorrFreqL As AeqCorrItem
     Public CorrFreqH As AeqCorrItem
@@ -554,7 +554,7 @@ End Class
     End Property
     ''' <summary>
     ''' This is also not on the COM interface. Index must lie in 0..UBoundCorr, and while _Corr
-    ''' is Nothing every index throws.
+    ''' is empty every index throws.
     ''' </summary>
     ReadOnly Property CorrItem(Index As Int32) As AeqCorrItem
         Get
@@ -602,7 +602,7 @@ End Class
         If IsNothing(_Corr) Then
             ReDim _Corr(0)
         Else
-            ' Same growth pattern, one slot per call. Before the first call _Corr is Nothing
+            ' Same growth pattern, one slot per call. Before the first call _Corr is empty
             ' and UBoundCorr reports -1.
             ReDim Preserve _Corr(_Corr.Length)
         End If

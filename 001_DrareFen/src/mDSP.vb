@@ -251,7 +251,8 @@ Module mDSP
     ''' </summary>
     Public Sub fdFastHannSmoothing(X() As Double, Y() As Double, ByVal sOctFactor As Double, ByVal FullBand As Boolean, ByVal FreqL As Double, ByVal FreqH As Double, ByVal Fs As Integer, ByVal N As Integer)
         ' All nine calls share X and Y, so each pStep has to write its own part of Y for the
-        ' result to be complete.
+        ' result to be complete. In place (X is Y) they read a copy of X, as the others write Y.
+        If X Is Y Then X = X.Clone()
         Parallel.For(0, 9, Sub(pStep As Integer) fdpHannSmoothing(X, Y, sOctFactor, FullBand, FreqL, FreqH, Fs, pStep, N))
     End Sub
 
@@ -259,6 +260,7 @@ Module mDSP
     ''' Same nine-way split as fdFastHannSmoothing, using the rectangular routine.
     ''' </summary>
     Public Sub fdFastRectSmoothing(X() As Double, Y() As Double, ByVal sOctFactor As Double, ByVal FullBand As Boolean, ByVal FreqL As Double, ByVal FreqH As Double, ByVal Fs As Integer, ByVal N As Integer)
+        If X Is Y Then X = X.Clone()
         Parallel.For(0, 9, Sub(pStep As Integer) fdpRectSmoothing(X, Y, sOctFactor, FullBand, FreqL, FreqH, Fs, pStep, N))
     End Sub
 
