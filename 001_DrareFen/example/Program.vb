@@ -11,6 +11,7 @@ Module Program
         Dim Player As Listen = ListenPart.Run(Seed, Args(1), Args(2))
         If Player Is Nothing Then Return 1
         PlotPart.Run(Player.TrackSamples, Player.TrackSampleRate)
+        AudioPart.Run(Seed)
         If Args.Length > 3 Then AeqPart.Run(Args(3))
         Return 0
     End Function

@@ -97,6 +97,14 @@ Public Class Audio
 
 #Region " Startup """
 
+	Public Sub New()
+		_Generator			= New Generator
+		_PsdData			= New PsdData(0)
+		AudioCallbackPtr	= AddressOf AudioCallback
+		_fftLen				= _Generator.fftLen
+		_PsdData.fftLen		= _fftLen
+	End Sub
+
 	Public Function Init(ByVal Seed As Int32) As Int32 Implements _Audio.Init
 
 		Const gSeed As UInt32 = &H7EBBD07C
@@ -489,7 +497,7 @@ Public Class Audio
 		Next
 
 		ReDim OutSamples(NR_INP_BUFFERS * NrOutCh * FrameSize - 1)
-		ReDim dSamples(NR_INP_BUFFERS * FrameSize - 1)
+		ReDim dSamples(Math.Max(NR_INP_BUFFERS * FrameSize, 4096 + FrameSize) - 1)
 	
 		' Input buffer for audio
 		ReDim cInpBuf(NR_INP_BUFFERS * NrInpCh * FrameSize - 1)
@@ -518,11 +526,11 @@ Public Class Audio
 		' Setup generator buffers
 		cGenBufReadPtr		= 0
 		_Generator.State	= Generator.GEN_STATE_RUNNING
-		' Fills the first block before the stream starts, so the first callback has samples to
-		' play.
+		' Fills the whole ring before the stream starts, so the first callback has samples to
+		' play; the generator thread then refills each block once it has been played.
 		If (FrameSize < 4096) Then
 			_Generator.GetSamples(dSamples, 0, 4096)
-			cGenBufWritePtr = 4096
+			cGenBufWritePtr = 0
 		Else
 			_Generator.GetSamples(dSamples, 0, FrameSize)
 			cGenBufWritePtr = FrameSize
@@ -577,9 +585,12 @@ Public Class Audio
 
 		Dim retVal	As PaError
 
-		' Stop all threads
-		retVal = Pa_StopStream(Stream)
-		Pa_CloseStream(Stream)
+		' Stop all threads. A closed stream is cleared, so a second StopStream skips it.
+		If (Stream <> IntPtr.Zero) Then
+			retVal = Pa_StopStream(Stream)
+			Pa_CloseStream(Stream)
+			Stream = IntPtr.Zero
+		End If
 		_Generator.State		= Generator.GEN_STATE_STOPPED
 
 		If (rEvent IsNot Nothing) Then
@@ -746,28 +757,12 @@ Public Class Audio
 						System.Buffer.BlockCopy(_PSD(ch).SpectrumPeakdB, 0, SpectrumPeakdB(ch), 0, 8 * NrFreq)
 						System.Buffer.BlockCopy(_PSD(ch).SpectrumFreq, 0, SpectrumFreq(ch), 0, 8 * NrFreq)
 					Next
-					' Upper bound 30 gives 31 values per band array, and likewise 61, 121, 241 and
-					' 481. Plots 0 to 2 are filled, matching the three RtadB entries.
+					' The band arrays come from the PSD of each channel, 1, 31, 61, 121, 241 or 481
+					' values for plots 0 to 2, and are copied so the host keeps what it holds.
 					For nr=0 To 2
 						For ch=0 To (NrInpCh-1)
-							Select Case Pars.Banding(nr)
-								Case eBanding.BANDING_NONE
-									ReDim RtadB(nr)(ch)(0), RtaPeakdB(nr)(ch)(0)
-								Case eBanding.BANDING_1D3
-									ReDim RtadB(nr)(ch)(30), RtaPeakdB(nr)(ch)(30)
-								Case eBanding.BANDING_1D6
-									ReDim RtadB(nr)(ch)(60), RtaPeakdB(nr)(ch)(60)
-								Case eBanding.BANDING_1D12
-									ReDim RtadB(nr)(ch)(120), RtaPeakdB(nr)(ch)(120)
-								Case eBanding.BANDING_1D24
-									ReDim RtadB(nr)(ch)(240), RtaPeakdB(nr)(ch)(240)
-								Case eBanding.BANDING_1D48
-									ReDim RtadB(nr)(ch)(480), RtaPeakdB(nr)(ch)(480)
-							End Select
-							For fr=0 To (RtadB(nr)(ch).Length - 1)
-								RtadB(nr)(ch)(fr) = -60 + 20 * ch
-								RtaPeakdB(nr)(ch)(fr) = -60 + 20 * ch + NR_INP_BUFFERS
-							Next
+							RtadB(nr)(ch)		= _PSD(ch).RtadB(nr).Clone()
+							RtaPeakdB(nr)(ch)	= _PSD(ch).RtaPeakdB(nr).Clone()
 						Next
 					Next
 					' Wakes the GUI thread, which raises DataAvailable and then sets gcEvent.

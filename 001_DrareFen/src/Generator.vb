@@ -1738,9 +1738,11 @@ Imports System.Runtime.InteropServices
             End If
             If StartLeveldB <> _StartLeveldB Then
                 _StartLeveldB = StartLeveldB
+                re_generate = True
             End If
             If EndLeveldB <> _EndLeveldB Then
                 _EndLeveldB = EndLeveldB
+                re_generate = True
             End If
             If Envelope <> _Envelope Then
                 _Envelope = Envelope
@@ -2071,9 +2073,11 @@ Imports System.Runtime.InteropServices
             End If
             If StartLeveldB <> _StartLeveldB Then
                 _StartLeveldB = StartLeveldB
+                re_generate = True
             End If
             If EndLeveldB <> _EndLeveldB Then
                 _EndLeveldB = EndLeveldB
+                re_generate = True
             End If
             If Envelope <> _Envelope Then
                 _Envelope = Envelope

@@ -70,6 +70,7 @@ Friend Class PSD
     Private RtaPeakHoldCount() As Integer = {0, 0, 0}
     Private wPtr As Integer = 0
     Private Win() As Double = mWindow.WindowGen(_WinType, _fftLen, _WinParam)
+    Private NoiseBw As Double = 1.0#
     Private tBuf(2 * _fftLen - 1) As Double
     Private Samples(_fftLen - 1) As Double
     Private TdSamples(_fftLen - 1) As Double
@@ -175,6 +176,7 @@ Friend Class PSD
             _AvgEnable = Params.AvgEnable
             ' Zero makes the next frame's weight 1, so it replaces whatever SpectrumdB held.
             AvgCount = 0
+            Array.Clear(RtaAvgCount, 0, 3)
         End If
 
         ' Check for peak hold change
@@ -291,6 +293,76 @@ Friend Class PSD
                 8 * (_fftLen \ 2 + 1))
         End If
 
+        ' RTA: a plot banded at 1/N octave gets 10N+1 bands centred on 1000 * 2^(k/N - 17/3), with
+        ' edges 2^(1/2N) below and above the centre. A band sums the power of the bins from its
+        ' lower edge up to its upper one (the nearest bin when none falls inside), divided by the
+        ' window's noise bandwidth so a full-scale sine reads 0 dB in its band. Averaging and peak
+        ' hold work per plot as for the spectrum; a new banding starts the plot afresh.
+        a = _Fs / _fftLen
+        For p As Integer = 0 To 2
+            Dim Bnd As eBanding = Params.Banding(p)
+            Dim Nb As Integer = 0
+            If (Bnd <> eBanding.BANDING_NONE) Then Nb = 3 << (CInt(Bnd) - 1)
+            If (Bnd <> _Banding(p)) Then
+                _Banding(p) = Bnd
+                ReDim RtadB(p)(10 * Nb)
+                ReDim RtaPeakdB(p)(10 * Nb)
+                For k As Integer = 0 To 10 * Nb
+                    RtaPeakdB(p)(k) = -1000.0#
+                Next
+                RtaAvgCount(p) = 0
+                RtaPeakHoldCount(p) = 0
+            End If
+            If (Nb = 0) Then Continue For
+
+            Dim Band(10 * Nb) As Double
+            For k As Integer = 0 To 10 * Nb
+                Dim fc As Double = 1000.0# * 2.0# ^ (k / Nb - 17.0# / 3.0#)
+                Dim j1 As Integer = CInt(Min(Ceiling(fc * 2.0# ^ (-0.5# / Nb) / a), _fftLen \ 2 + 1))
+                Dim j2 As Integer = CInt(Min(Ceiling(fc * 2.0# ^ (0.5# / Nb) / a), _fftLen \ 2 + 1)) - 1
+                If (j2 < j1) Then
+                    j1 = CInt(Min(Round(fc / a), _fftLen \ 2))
+                    j2 = j1
+                End If
+                For j As Integer = j1 To j2
+                    Band(k) += Spectrum(j)
+                Next
+                Band(k) = 10.0# * Log10(Max(Band(k) / NoiseBw, 1.0E-20))
+            Next
+
+            If (_PeakHoldEnable) Then
+                Dim NewPeak As Boolean = False
+                For k As Integer = 0 To 10 * Nb
+                    If (RtaPeakdB(p)(k) < Band(k)) Then
+                        RtaPeakdB(p)(k) = Band(k)
+                        NewPeak = True
+                        RtaPeakHoldCount(p) = 0
+                    End If
+                Next
+                If (Not NewPeak And PeakHoldFrames > 0) Then
+                    RtaPeakHoldCount(p) = RtaPeakHoldCount(p) + 1
+                    If (RtaPeakHoldCount(p) > PeakHoldFrames) Then
+                        Band.CopyTo(RtaPeakdB(p), 0)
+                        RtaPeakHoldCount(p) = 0
+                    End If
+                End If
+            Else
+                Band.CopyTo(RtaPeakdB(p), 0)
+            End If
+
+            If _AvgEnable Then
+                If RtaAvgCount(p) < NrAvg Then
+                    RtaAvgCount(p) = RtaAvgCount(p) + 1
+                End If
+                ToDo = 1.0# / RtaAvgCount(p)
+                For k As Integer = 0 To 10 * Nb
+                    RtadB(p)(k) = RtadB(p)(k) + (Band(k) - RtadB(p)(k)) * ToDo
+                Next
+            Else
+                Band.CopyTo(RtadB(p), 0)
+            End If
+        Next
+
         ' Return success
         Return 0
     End Function
@@ -312,9 +384,13 @@ Friend Class PSD
         ' Scales the coefficients to sum to 1, so a rectangular window of 8 becomes 0.125
         ' each.
         wsc = 1.0# / wSum
+        ' The noise bandwidth in bins is then fftLen * sum(w^2), 1.5 for Hann.
+        NoiseBw = 0
         For i As Integer = 0 To _fftLen - 1
             Win(i) *= wsc
+            NoiseBw += Win(i) * Win(i)
         Next i
+        NoiseBw *= _fftLen
     End Sub
 
 End Class
