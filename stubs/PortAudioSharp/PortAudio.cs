@@ -14,7 +14,6 @@ namespace PortAudioSharp
         public enum PaError : int
         {
             paNoError = 0,
-            paInvalidDevice = -9996,
             paHostApiNotFound = -9979,
         }
 
@@ -32,24 +31,17 @@ namespace PortAudioSharp
         [Flags]
         public enum PaStreamFlags : ulong
         {
-            paNoFlag = 0,
             paClipOff = 0x1,
         }
 
         [Flags]
         public enum PaStreamCallbackFlags : ulong
         {
-            paInputUnderflow = 0x1,
-            paInputOverflow = 0x2,
-            paOutputUnderflow = 0x4,
-            paOutputOverflow = 0x8,
         }
 
         public enum PaStreamCallbackResult : int
         {
             paContinue = 0,
-            paComplete = 1,
-            paAbort = 2,
         }
 
         [StructLayout(LayoutKind.Sequential)]
