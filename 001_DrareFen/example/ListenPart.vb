@@ -10,7 +10,12 @@ Module ListenPart
         Dim Completed As New Threading.ManualResetEventSlim(False)
         AddHandler Player.ImportTrackCompleted, Sub() Completed.Set()
         IO.Directory.CreateDirectory(Playlist)
-        Console.WriteLine("ImportTrack({0}) = {1}", Track, Player.ImportTrack(Track, Playlist))
+        Dim Result As Integer = Player.ImportTrack(Track, Playlist)
+        Console.WriteLine("ImportTrack({0}) = {1}", Track, Result)
+        If Result <> 0 Then
+            Console.WriteLine("Listen refused the track {0}", Track)
+            Return Nothing
+        End If
         If Not Completed.Wait(60000) Then Return Nothing
         Console.WriteLine("track {0}: format {1}, {2} Hz, {3} samples, {4}:{5:00}:{6:00}.{7:000}",
                           Player.TrackName, Player.TrackFormat, Player.TrackSampleRate, Player.TrackLengthSamples,
