@@ -98,7 +98,6 @@ Friend Class PSD
         ByVal Params As PsdData) As Integer
 
         Dim Available As Integer
-        Dim ToDo As Double
         Dim fBuf() As Double
         Dim N As Integer
         Dim a As Double
@@ -236,62 +235,8 @@ Friend Class PSD
         ' Compute the spectrum
         DrareFen.mDSP.rPSD(TdSamples, tBuf, Spectrum, fBuf, _fftLen)
 
-        ' Copy to the peak hold if enabled
-        If (_PeakHoldEnable) Then
-            Dim NewPeak As Boolean = False
-            ' Check if the spectrum exceeds the current peaks
-            For i As Integer = 0 To _fftLen \ 2
-                ' Any rising bin resets the one shared counter, so the whole trace is held
-                ' until no bin has risen for more than PeakHoldFrames calls.
-                If (SpectrumPeakdB(i) < fBuf(i)) Then
-                    SpectrumPeakdB(i) = fBuf(i)
-                    NewPeak = True
-                    PeakHoldCount = 0
-                End If
-            Next i
-            ' If no new peaks are set, check
-            ' how long the previous one has been held
-            If (Not NewPeak And PeakHoldFrames > 0) Then
-                ' Counting only runs when PeakHoldFrames > 0. With 0, peaks are held until
-                ' peak hold is toggled or fftLen changes.
-                PeakHoldCount = PeakHoldCount + 1
-                If (PeakHoldCount > PeakHoldFrames) Then
-                    ' On release the peak trace is replaced by the current frame, not decayed.
-                    ' BlockCopy counts bytes: 8 per Double times fftLen \ 2 + 1 bins, which is
-                    ' 40 bytes for fftLen 8.
-                    System.Buffer.BlockCopy( _
-                    fBuf, 0, _
-                    SpectrumPeakdB, 0, _
-                    8 * (_fftLen \ 2 + 1))
-                    PeakHoldCount = 0
-                End If
-            End If
-        Else
-            ' Just copy
-            System.Buffer.BlockCopy( _
-                fBuf, 0, _
-                SpectrumPeakdB, 0, _
-                8 * (_fftLen \ 2 + 1))
-        End If
-
-        ' Copy to the internal averaging memory
-        If _AvgEnable Then
-            ' While AvgCount climbs to NrAvg, each frame gets equal weight 1 / AvgCount. After
-            ' that every new frame keeps weight 1 / NrAvg, giving an exponential average.
-            If AvgCount < NrAvg Then
-                AvgCount = AvgCount + 1
-            End If
-            ToDo = 1.0# / AvgCount
-            For i As Integer = 0 To _fftLen \ 2
-                SpectrumdB(i) = SpectrumdB(i) + _
-                    (fBuf(i) - SpectrumdB(i)) * ToDo
-            Next
-        Else
-            System.Buffer.BlockCopy( _
-                fBuf, 0, _
-                SpectrumdB, 0, _
-                8 * (_fftLen \ 2 + 1))
-        End If
+        ' Peak hold and averaging
+        HoldAndAverage(fBuf, SpectrumPeakdB, SpectrumdB, PeakHoldCount, AvgCount)
 
         ' RTA: a plot banded at 1/N octave gets 10N+1 bands centred on 1000 * 2^(k/N - 17/3), with
         ' edges 2^(1/2N) below and above the centre. A band sums the power of the bins from its
@@ -330,42 +275,77 @@ Friend Class PSD
                 Band(k) = 10.0# * Log10(Max(Band(k) / NoiseBw, 1.0E-20))
             Next
 
-            If (_PeakHoldEnable) Then
-                Dim NewPeak As Boolean = False
-                For k As Integer = 0 To 10 * Nb
-                    If (RtaPeakdB(p)(k) < Band(k)) Then
-                        RtaPeakdB(p)(k) = Band(k)
-                        NewPeak = True
-                        RtaPeakHoldCount(p) = 0
-                    End If
-                Next
-                If (Not NewPeak And PeakHoldFrames > 0) Then
-                    RtaPeakHoldCount(p) = RtaPeakHoldCount(p) + 1
-                    If (RtaPeakHoldCount(p) > PeakHoldFrames) Then
-                        Band.CopyTo(RtaPeakdB(p), 0)
-                        RtaPeakHoldCount(p) = 0
-                    End If
-                End If
-            Else
-                Band.CopyTo(RtaPeakdB(p), 0)
-            End If
-
-            If _AvgEnable Then
-                If RtaAvgCount(p) < NrAvg Then
-                    RtaAvgCount(p) = RtaAvgCount(p) + 1
-                End If
-                ToDo = 1.0# / RtaAvgCount(p)
-                For k As Integer = 0 To 10 * Nb
-                    RtadB(p)(k) = RtadB(p)(k) + (Band(k) - RtadB(p)(k)) * ToDo
-                Next
-            Else
-                Band.CopyTo(RtadB(p), 0)
-            End If
+            HoldAndAverage(Band, RtaPeakdB(p), RtadB(p), RtaPeakHoldCount(p), RtaAvgCount(p))
         Next
 
         ' Return success
         Return 0
     End Function
+
+    ''' <summary>
+    ''' Peak hold and averaging of one frame in dB, shared by the spectrum and the RTA plots: each
+    ''' has its own peak and average traces and its own hold and average counters.
+    ''' </summary>
+    Private Sub HoldAndAverage(ByVal Frame() As Double, ByVal PeakdB() As Double, ByVal AvgdB() As Double, ByRef HoldCount As Integer, ByRef Count As Integer)
+        Dim ToDo As Double
+
+        ' Copy to the peak hold if enabled
+        If (_PeakHoldEnable) Then
+            Dim NewPeak As Boolean = False
+            ' Check if the frame exceeds the current peaks
+            For i As Integer = 0 To Frame.Length - 1
+                ' Any rising bin resets the one shared counter, so the whole trace is held
+                ' until no bin has risen for more than PeakHoldFrames calls.
+                If (PeakdB(i) < Frame(i)) Then
+                    PeakdB(i) = Frame(i)
+                    NewPeak = True
+                    HoldCount = 0
+                End If
+            Next i
+            ' If no new peaks are set, check
+            ' how long the previous one has been held
+            If (Not NewPeak And PeakHoldFrames > 0) Then
+                ' Counting only runs when PeakHoldFrames > 0. With 0, peaks are held until
+                ' peak hold is toggled or fftLen changes.
+                HoldCount = HoldCount + 1
+                If (HoldCount > PeakHoldFrames) Then
+                    ' On release the peak trace is replaced by the current frame, not decayed.
+                    ' BlockCopy counts bytes: 8 per Double times the frame's length, which is
+                    ' 40 bytes for the fftLen \ 2 + 1 bins of fftLen 8.
+                    System.Buffer.BlockCopy( _
+                    Frame, 0, _
+                    PeakdB, 0, _
+                    8 * Frame.Length)
+                    HoldCount = 0
+                End If
+            End If
+        Else
+            ' Just copy
+            System.Buffer.BlockCopy( _
+                Frame, 0, _
+                PeakdB, 0, _
+                8 * Frame.Length)
+        End If
+
+        ' Copy to the internal averaging memory
+        If _AvgEnable Then
+            ' While Count climbs to NrAvg, each frame gets equal weight 1 / Count. After
+            ' that every new frame keeps weight 1 / NrAvg, giving an exponential average.
+            If Count < NrAvg Then
+                Count = Count + 1
+            End If
+            ToDo = 1.0# / Count
+            For i As Integer = 0 To Frame.Length - 1
+                AvgdB(i) = AvgdB(i) + _
+                    (Frame(i) - AvgdB(i)) * ToDo
+            Next
+        Else
+            System.Buffer.BlockCopy( _
+                Frame, 0, _
+                AvgdB, 0, _
+                8 * Frame.Length)
+        End If
+    End Sub
 
     Private Sub ComputeWindow()
         Dim wSum As Double
