@@ -381,10 +381,10 @@ Public Class Audio
 		For Nr=0 To (NrDevices-1)
 			Info = GetDeviceInfo(Nr)
 			' Here InOut above 0 means output, and 0 or a negative value means input. A match
-			' needs the exact channel count as well as the name.
+			' needs the exact channel count and the driver as well as the name.
 			DeviceIdx = Info.maxInputChannels
 			If (InOut > 0) Then DeviceIdx = Info.maxOutputChannels
-			If ((Info.name = DeviceName) And (DeviceIdx = NrChannels)) Then
+			If ((Info.name = DeviceName) And (DeviceIdx = NrChannels) And (Info.hostApi = DriverIdx)) Then
 				IsDeviceAvailable = 1
 				Exit Function
 			End If
@@ -422,7 +422,7 @@ Public Class Audio
 		If (retVal = PaError.paNoError) Then
 			Return (1)
 		Else
-			Return (1)
+			Return (0)
 		End If
 
 	End Function
@@ -434,7 +434,7 @@ Public Class Audio
 
 		retVal = PaAsio_ShowControlPanel(DeviceId, Unused)
 
-		Return (0)
+		Return (retVal)
 
 	End Function
 
@@ -617,14 +617,10 @@ Public Class Audio
 		Dim ch			As Int32
 
 		' Get block of input samples and store them into big buffer for input stream (reader and writer must be synchronised)
-		For fr=0 To (frameCount-1)
-			For ch=0 To (NrInpCh-1)
-				cInpBuf(cInpBufWritePtr + NrInpCh * fr + ch) = dSamples(fr + cGenBufReadPtr)
-			Next
-		Next
+		Marshal.Copy(input, cInpBuf, cInpBufWritePtr, NrInpCh * frameCount)
 		' Ring wrap for the write position. Example with 2 channels and FrameSize 256: the ring
 		' holds 10*2*256 = 5120 floats, so a write position of 4608 plus a 512-float block reaches
-		' 5120 and wraps to 512-(5120-4608) = 0. The copy loop above does not wrap its index, so
+		' 5120 and wraps to 512-(5120-4608) = 0. The copy above does not wrap its index, so
 		' each block must end exactly at the ring end, which holds while every callback delivers
 		' FrameSize frames.
 		If ((cInpBufWritePtr + NrInpCh * frameCount) < (NR_INP_BUFFERS * NrInpCh * FrameSize)) Then
@@ -733,6 +729,11 @@ Public Class Audio
 					' Compute PSD for all channels
 					Parallel.For(0, NrInpCh, Sub(j) _PSD(j).Compute(wSamples(j), Pars))
 
+					' Waits until the previous DataAvailable handler has returned, so the host
+					' never sees the export arrays change or get resized while it reads them.
+					' gcEvent starts signalled so the first block does not block here.
+					gcEvent.WaitOne()
+
 					' Copy internal variables to application visible export variables
 					NrFreq = Pars.fftLen \ 2 + 1
 					If (SpectrumdB(0).Length <> NrFreq) Then
@@ -743,11 +744,6 @@ Public Class Audio
 							ReDim SpectrumFreq(ch)(NrFreq-1)
 						Next
 					End If
-
-					' Waits until the previous DataAvailable handler has returned, so the host
-					' never sees the export arrays change while it reads them. gcEvent starts
-					' signalled so the first block does not block here.
-					gcEvent.WaitOne()
 					For ch=0 To (NrInpCh-1)
 						' BlockCopy counts bytes: 4 per Single and 8 per Double. Example:
 						' FrameSize 1024 gives 4096 bytes.

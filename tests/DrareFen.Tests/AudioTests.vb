@@ -1,7 +1,7 @@
 Imports Xunit
 
-' Every test that opens the sound device is in this class, so no two stream at once. The input
-' is the generator's output looped back by AudioCallback, so what is analysed is what it plays.
+' Every test that opens the sound device is in this class, so no two stream at once. The device
+' stand-in wires each output back to its input, so what is analysed is what the generator plays.
 Public Class AudioTests
 
     ' The input thread hands each block's PSD to Parallel.For, which waits for a pool thread; the
@@ -76,20 +76,22 @@ Public Class AudioTests
             Assert.Equal(0, Snd.IsDeviceAvailable(Drivers(Drv), Snd.DeviceName(Inp), 3, 0))
             Assert.Equal(0, Snd.IsDeviceAvailable("no such driver", Snd.DeviceName(Inp), 2, 0))
             Assert.Equal(1, Snd.IsFormatSupported(Inp, Out, 48000))
-            Assert.Equal(0, Snd.ShowAsioControlPanel(Inp))
+            Assert.Equal(0, Snd.IsFormatSupported(Inp, Out, 44100))
+            Assert.NotEqual(0, Snd.ShowAsioControlPanel(Inp))
         Finally
             Snd.Close()
         End Try
     End Sub
 
     ' Blocks of 256 frames: the generator ring (4096) is longer than the input ring (10 blocks),
-    ' and the played sine must run on across every block and every turn of both rings.
+    ' and the played sine must run on across every block and every turn of both rings. The first
+    ' 12 blocks hold the device's latency and the generator's fade-in.
     <Fact>
     Public Sub J3_StreamPlaysTheGeneratorWithoutAGapAndStopsTwice()
         Dim Snd As Audio = Open(256, 1000)
         Dim Played As New List(Of Single)
         Try
-            Stream(Snd, 60, Sub(n, H) If n > 5 Then Played.AddRange(H.GetInpSamples(0)))
+            Stream(Snd, 60, Sub(n, H) If n > 12 Then Played.AddRange(H.GetInpSamples(0)))
             Assert.Equal(0, Snd.Underrun)
             Assert.Equal(0, Snd.StopStream())
             Dim Heard As Integer = Played.Count
@@ -104,7 +106,24 @@ Public Class AudioTests
         For i As Integer = 1 To Played.Count - 2
             Assert.InRange(Played(i + 1) + Played(i - 1) - C * Played(i), -0.0001, 0.0001)
         Next
-        Assert.True(Played.Count >= 54 * 256)
+        Assert.True(Played.Count >= 47 * 256)
+    End Sub
+
+    ' Each input channel reads what its cable carries: with channel 2's pulled it hears silence.
+    <Fact>
+    Public Sub J3_EachInputChannelIsWhatItsCableCarries()
+        Dim Snd As Audio = Open(1024, 1000)
+        Dim Peak() As Single = Nothing
+        Try
+            Stream(Snd, 16, Sub(n, H)
+                                If n = 2 Then Process.Start("jack_disconnect", "loopback:capture_2 PortAudio:in_1").WaitForExit()
+                                If n > 8 Then Peak = {H.GetInpSamples(0).Max(), H.GetInpSamples(1).Max(Function(x) Math.Abs(x))}
+                            End Sub)
+        Finally
+            Snd.Close()
+        End Try
+        Assert.InRange(Peak(0), 0.99F, 1.0F)
+        Assert.Equal(0.0F, Peak(1))
     End Sub
 
     <Fact>
@@ -279,17 +298,17 @@ Public Class AudioTests
 
     ' Averaging over 1000 ms (47 blocks) and peak hold of 200 ms (9 blocks), for the spectrum
     ' and the bands alike: once the sine is muted the average falls gradually while the peak
-    ' holds, and the peak lets go after the hold time.
+    ' holds, and the peak lets go after the hold time. Averaging starts once the sine is heard.
     <Fact>
     Public Sub AveragingAndPeakHoldFollowTheirTimes()
         Dim Snd As Audio = Open(1024, 1500)
         Snd.fftLen = 1024
         Snd.SetPsdBanding(0, 1)
-        Snd.SetPsdAveraging(True, 1000)
         Snd.SetPsdPeakHold(True, 200)
         Dim Raw As New List(Of Double), Avg As New List(Of Double()), Peak As New List(Of Double())
         Try
             Stream(Snd, 50, Sub(n, H)
+                                If n = 5 Then H.SetPsdAveraging(True, 1000)
                                 If n = 20 Then H.Generator.Mute = True
                                 Raw.Add(H.GetSpectrum(0)(32))
                                 Avg.Add({H.GetSpectrumdB(0)(32), H.GetRtadB(0, 0)(19)})
@@ -298,7 +317,7 @@ Public Class AudioTests
         Finally
             Snd.Close()
         End Try
-        Dim m As Integer = Raw.FindIndex(Function(v) v < 0.000000000001)
+        Dim m As Integer = Raw.FindIndex(19, Function(v) v < 0.000000000001)
         Assert.InRange(m, 20, 35)
         For k As Integer = 0 To 1
             Assert.InRange(Avg(m - 2)(k), -1.0, 0.05)
