@@ -59,13 +59,14 @@ Friend Class PSD
     Private _PeakHoldTimeMs As Integer = 3000
 
     ''' <summary>
-    ''' Field initializers run in declaration order, so these must stay below _AvgTimeMs, _Fs
-    ''' and _frameLen. The defaults give 1000 * 0.001 * 48000 / 8 = 6000 frames.
+    ''' Field initializers run in declaration order, so these must stay below _AvgTimeMs,
+    ''' _PeakHoldTimeMs, _Fs and _frameLen. The defaults give 1000 * 0.001 * 48000 / 8 = 6000
+    ''' frames of averaging and 18000 of peak hold.
     ''' </summary>
     Private NrAvg As Integer = CInt(_AvgTimeMs * 0.001 * _Fs / _frameLen)
     Private AvgCount As Integer = 0
     Private RtaAvgCount() As Integer = {0, 0, 0}
-    Private PeakHoldFrames As Integer = CInt(_AvgTimeMs * 0.001 * _Fs / _frameLen)
+    Private PeakHoldFrames As Integer = CInt(_PeakHoldTimeMs * 0.001 * _Fs / _frameLen)
     Private PeakHoldCount As Integer = 0
     Private RtaPeakHoldCount() As Integer = {0, 0, 0}
     Private wPtr As Integer = 0
@@ -91,6 +92,9 @@ Friend Class PSD
         ReDim RtaPeakdB(0)(0)
         ReDim RtaPeakdB(1)(0)
         ReDim RtaPeakdB(2)(0)
+        ' Compute rebuilds the window only when a setting changes, so the default one is
+        ' normalized here.
+        ComputeWindow()
     End Sub
 
     Function Compute( _

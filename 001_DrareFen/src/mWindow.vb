@@ -58,11 +58,13 @@ Module mWindow
                 a = WParam
 
                 ' Beta comes from the attenuation in dB. For WParam = 80, i = 0.1102 * 71.3, about
-                ' 7.857.
+                ' 7.857. Below 21 dB beta is 0, a rectangular window.
                 If a > 50.0# Then
                     i = 0.1102 * (a - 8.7)
-                Else
+                ElseIf a > 21.0# Then
                     i = 0.5842 * (a - 21) ^ 0.4 + 0.07886 * (a - 21)
+                Else
+                    i = 0
                 End If
 
                 For m = 0 To N \ 2
@@ -154,13 +156,13 @@ Module mWindow
 
                 ' *******************************************************************************
                 ' * Blackman Nuttall Window (WP1=dummy param)
-                ' * 0.3535819 - 0.4891775 * COS(2*PI*(n+1)/M) + 0.1365995 COS(4*PI*(n+1)/M)
+                ' * 0.3635819 - 0.4891775 * COS(2*PI*(n+1)/M) + 0.1365995 COS(4*PI*(n+1)/M)
                 ' *           - 0.0106411 COS(6*PI*(n+1)/M)
                 ' * http://edoc.mpg.de/programs/twofact/original/node5.html
                 ' *******************************************************************************
             Case 7
                 For m = 0 To N \ 2
-                    Win(m) = 0.3535819 - 0.4891775 * Math.Cos((m + 1) * 2.0# * Math.PI / j) + 0.1365995 * Math.Cos((m + 1) * 4.0# * Math.PI / j) - _
+                    Win(m) = 0.3635819 - 0.4891775 * Math.Cos((m + 1) * 2.0# * Math.PI / j) + 0.1365995 * Math.Cos((m + 1) * 4.0# * Math.PI / j) - _
                                 0.0106411 * Math.Cos((m + 1) * 6.0# * Math.PI / j)
                 Next
 

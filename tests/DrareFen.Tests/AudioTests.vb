@@ -273,18 +273,18 @@ Public Class AudioTests
     End Sub
 
     ' An on-bin full-scale sine reads 0 dB in its bin and its 1/3-octave band (1587 Hz, 19)
-    ' whatever the window.
+    ' whatever the window; a Kaiser window below 21 dB is rectangular.
     <Fact>
     Public Sub FullScaleSineReadsZeroDecibelsWhateverTheWindow()
         Dim Snd As Audio = Open(1024, 1500)
         Snd.fftLen = 1024
         Snd.SetPsdBanding(0, 1)
-        Dim Windows() As Integer = {0, 3, 6, 1, 11}
-        Dim Bin(4) As Double, Band(4) As Double
+        Dim Windows() As Integer = {0, 3, 6, 1, 11, 1}, Params() As Double = {80, 80, 80, 80, 0.5, 10}
+        Dim Bin(5) As Double, Band(5) As Double
         Try
             Stream(Snd, 6 * Windows.Length, Sub(n, H)
                                                 Dim w As Integer = (n - 1) \ 6
-                                                If (n - 1) Mod 6 = 0 Then H.SetPsdWindow(Windows(w), If(Windows(w) = 11, 0.5, 80))
+                                                If (n - 1) Mod 6 = 0 Then H.SetPsdWindow(Windows(w), Params(w))
                                                 If (n - 1) Mod 6 = 5 Then Bin(w) = H.GetSpectrumdB(0)(32) : Band(w) = H.GetRtadB(0, 0)(19)
                                             End Sub)
         Finally
@@ -294,6 +294,23 @@ Public Class AudioTests
             Assert.InRange(Bin(w), -0.02, 0.02)
             Assert.InRange(Band(w), -0.2, 0.02)
         Next
+    End Sub
+
+    ' Blackman-Nuttall's sidelobes lie below -98 dB: 9.5 bins from a sine halfway between two
+    ' bins (1523.4 Hz, bin 32.5) the spectrum reads below -100 dB.
+    <Fact>
+    Public Sub BlackmanNuttallLeaksNoMoreThanItsSidelobes()
+        Dim Snd As Audio = Open(1024, 1523.4375)
+        Snd.fftLen = 1024
+        Snd.SetPsdWindow(7, 80)
+        Dim dB() As Double = Nothing
+        Try
+            Stream(Snd, 8, Sub(n, H) dB = H.GetSpectrumdB(0).ToArray())
+        Finally
+            Snd.Close()
+        End Try
+        Assert.InRange(dB(Loudest(dB)), -1.0, 0.0)
+        Assert.InRange(dB(42), -200.0, -100.0)
     End Sub
 
     ' Averaging over 1000 ms (47 blocks) and peak hold of 200 ms (9 blocks), for the spectrum
