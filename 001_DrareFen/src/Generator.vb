@@ -1307,13 +1307,13 @@ Imports System.Runtime.InteropServices
                 ramp1 = 1000
                 ramp2 = 1000
                 CurrentGain = 0.001
-                ' Blocks under 2048 samples use 500-sample ramps at twice the step. Both ramps
-                ' then fit in blocks of 1000 to 2047 samples, and a gain of 1.0 still reaches
-                ' zero.
+                ' Blocks under 2048 samples use 500-sample ramps at twice the step, and blocks
+                ' under 1000 ramps of half the block. Both ramps then fit in the block, and a gain
+                ' of 1.0 still reaches zero.
                 If NrSamples < 2048 Then
-                    ramp1 = 500
-                    ramp2 = 500
-                    CurrentGain = 0.002
+                    ramp1 = Math.Min(500, NrSamples \ 2)
+                    ramp2 = ramp1
+                    CurrentGain = 1.0 / ramp1
                 End If
                 Select Case ActualType
                     Case GEN_TYPE_SINE

@@ -177,6 +177,13 @@ Public Class AudioTests
         Gen.GetSamples(X, 0, 48000)
         Assert.InRange(Amplitude(X, 500), 0.245, 0.257)
         Assert.InRange(Amplitude(X, 4000), 0.123, 0.129)
+        ' A change while running fades out and in within a block shorter than the ramps.
+        Dim B(255) As Double
+        Gen.DualToneGenInit(1000, 4000, -6, -12)
+        Gen.GetSamples(B, 0, 256)
+        Assert.Equal(0.0, B(127))
+        Gen.GetSamples(X, 0, 48000)
+        Assert.InRange(Amplitude(X, 1000), 0.245, 0.257)
         Gen.Mute = True
         Gen.GetSamples(X, 0, 48000)
         Assert.Equal(0.0, X.Skip(1000).Max(Function(v) Math.Abs(v)))
