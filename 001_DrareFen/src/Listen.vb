@@ -218,8 +218,8 @@ Public Class Listen
         ' Update track attributes
         _TrackName = IO.Path.GetFileNameWithoutExtension(TrackPathName)
 
-        ' Check if the track file is a raw track file
-        If BinaryReader.ReadInt32() <> _TrackMagic Then
+        ' Check if the track file is a raw track file with a whole header
+        If BinaryReader.BaseStream.Length < 32 OrElse BinaryReader.ReadInt32() <> _TrackMagic Then
             BinaryReader.Close()
             Return 1
         End If
@@ -286,7 +286,9 @@ Public Class Listen
             _PlaybackLength = Length
         End If
 
-        ' Start a new playback
+        ' Start a new playback, running before its thread starts so a StopPlayback right after
+        ' this stops it
+        _PlaybackStatus = PLAYBACK_RUNNING
         _PlaybackThread = New Threading.Thread(AddressOf PlaybackBackgroundTask)
         _PlaybackThread.Start()
 
@@ -312,16 +314,16 @@ Public Class Listen
 
 
     ''' <summary>
-    ''' This reads only the stored format code from the header. It returns -1 if the file cannot be
-    ''' opened or lacks the magic.
+    ''' This reads only the stored format code from the header. It returns -1 before Init, or if
+    ''' the file cannot be opened, is too short or lacks the magic.
     ''' </summary>
     Public Function GetTrackFormat(ByVal TrackPathName As String) As Integer Implements _Listen.GetTrackFormat
 
         ' Return if not initialized
-        If _Seed = 0 Then Return 1
+        If _Seed = 0 Then Return -1
 
         ' Wait until complete import track is finished
-        If _ImportTrackThread.ThreadState = Threading.ThreadState.Running Then _ImportTrackThread.Join()
+        If _ImportTrackThread.IsAlive Then _ImportTrackThread.Join()
 
         ' Open selected track file
         Dim BinaryReader As IO.BinaryReader
@@ -333,7 +335,7 @@ Public Class Listen
         End Try
 
         ' Check if the track file is a raw track file
-        If BinaryReader.ReadInt32() <> _TrackMagic Then
+        If BinaryReader.BaseStream.Length < 8 OrElse BinaryReader.ReadInt32() <> _TrackMagic Then
             BinaryReader.Close()
             Return -1
         End If
@@ -563,8 +565,6 @@ Public Class Listen
         ' Initialize playback buffer
         Dim PlaybackBuffer(PlaybackBufferLength - 1) As Single
 
-        ' Set playback status to started
-        _PlaybackStatus = PLAYBACK_RUNNING
         ' Every new playback begins at the range start.
         _PlaybackPosition = _PlaybackStartPosition
 

@@ -45,6 +45,18 @@ Public Class ListenTests
 
         Dim Raw As String = IO.Path.Combine(Dir, "tone")
         Assert.Equal(0, Player.GetTrackFormat(Raw))
+        ' GetTrackFormat waits for an import that is still running (here held in its
+        ' StartProcessing handler): the raw file is then whole.
+        Dim Started As New Threading.ManualResetEventSlim(False)
+        AddHandler Player.StartProcessing, Sub()
+                                               Started.Set()
+                                               Threading.Thread.Sleep(200)
+                                           End Sub
+        Assert.Equal(0, Player.ImportTrack(IO.Path.Combine(Dir, "tone.wav"), Dir))
+        Assert.True(Started.Wait(30000))
+        Threading.Thread.Sleep(20)
+        Assert.Equal(0, Player.GetTrackFormat(Raw))
+        Assert.Equal(32 + 4 * 10000, New IO.FileInfo(Raw).Length)
         Dim Reader As New Listen
         Reader.Init(Seed.Value)
         Assert.Equal(0, Reader.OpenTrack(Raw))
