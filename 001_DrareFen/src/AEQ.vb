@@ -1907,7 +1907,13 @@ Public Class AEQ
                     ' IsChanged flag.
                     Target_Update(False)
                     If BgThreadRestartRequest Then Continue While
+                    ' Post-EQ, type and FIR changes staged with the target are applied here, as
+                    ' this block clears their flags.
+                    If PostEqParamsChanged Then PostEq_Update()
+                    If BgThreadRestartRequest Then Continue While
                     TargetPostEq_Update()
+                    If BgThreadRestartRequest Then Continue While
+                    If AeqTypeChanged Or AeqFirParamsChanged Then AeqCorr_Update()
                     If BgThreadRestartRequest Then Continue While
                     Aeq_Update()
                     If BgThreadRestartRequest Then Continue While
@@ -1923,6 +1929,10 @@ Public Class AEQ
                     PostEq_Update()
                     If BgThreadRestartRequest Then Continue While
                     TargetPostEq_Update()
+                    If BgThreadRestartRequest Then Continue While
+                    ' Type and FIR changes staged with the post-EQ are applied here, as this block
+                    ' clears their flags.
+                    If AeqTypeChanged Or AeqFirParamsChanged Then AeqCorr_Update()
                     If BgThreadRestartRequest Then Continue While
                     Aeq_Update()
                     If BgThreadRestartRequest Then Continue While
@@ -2999,9 +3009,9 @@ Public Class AEQ
                                        End If
                                    End Sub)
 
-                ' Candidate 1 is taken only when its best score is strictly below candidate 2's,
+                ' Candidate 1 is taken only when its best score is strictly above candidate 2's,
                 ' so equal scores choose candidate 2.
-                If tTargetBellGainMagndB1 < tTargetBellGainMagndB2 Then
+                If tTargetBellGainMagndB1 > tTargetBellGainMagndB2 Then
                     tBellFreq = tBellFreq1
                     tBellGain = tTargetBellGainTable1(tTargetBellGainQIdx1)
                     tBellGainIdx = tTargetBellQIdx1(tTargetBellGainQIdx1)

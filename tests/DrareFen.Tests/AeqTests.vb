@@ -148,6 +148,23 @@ Public Class AeqTests
         End Try
     End Sub
 
+    ' A +3 dB target at 4 kHz asks for a boost there as well as the cut on the resonance: the
+    ' first bell goes to the candidate that scores higher, the larger cut.
+    <Fact>
+    Public Sub IirPlacesTheBetterScoringCandidateFirst()
+        Dim P As New AeqParams With {.AeqType = AEQ.AEQ_TYPE_IIR}
+        P.Target.AddPeq(New PeqParams With {.Freq = 4000, .Gain = 3, .Q = 2})
+        Dim Eq As New AEQ
+        Try
+            Import(Eq, P)
+            Assert.InRange(Eq.AeqIirFreq(0), F0 - 50, F0 + 50)
+            Assert.InRange(Eq.AeqIirGain(0), 0, 29)
+            Assert.Contains(Enumerable.Range(1, 9), Function(k) Math.Abs(Eq.AeqIirFreq(k) - 4000) < 500 AndAlso Eq.AeqIirGain(k) > 30)
+        Finally
+            Eq.Close()
+        End Try
+    End Sub
+
     <Fact>
     Public Sub TargetAndPostEqBellsAddTheirGainAtTheirFrequency()
         Dim Eq As New AEQ
@@ -172,6 +189,22 @@ Public Class AeqTests
             Assert.True(Done.WaitOne(30000))
             Assert.Equal(-4.0, Eq.PostEqMagndB(K8), 0.01)
             Assert.Equal(Eq.TargetMagndB(K8) + Eq.PostEqMagndB(K8), Eq.TargetPostEqMagndB(K8), 1.0E-9)
+
+            ' A new target, new post-EQ bells and a new type staged together (here while the
+            ' worker raises DataAvailable) are all applied: IIR drops FIR's 300 Hz floor.
+            T.Peq(0).Gain = 3 : T.Peq(0).IsChanged = True
+            E.Peq(0).Gain = -2 : E.Peq(0).IsChanged = True
+            Dim Pass As Integer = 0
+            AddHandler Eq.DataAvailable, Sub()
+                                             Pass += 1
+                                             If Pass = 1 Then Eq.SetTarget(T) : Eq.SetPostEq(E) : Eq.AeqType = AEQ.AEQ_TYPE_IIR
+                                         End Sub
+            Assert.Equal(300.0, Eq.AeqMagnCorr.AutoFreqL)
+            Eq.AeqMaxBoostdB += 1
+            Assert.True(Threading.SpinWait.SpinUntil(Function() Pass = 2, 30000))
+            Assert.Equal(3.0, Eq.TargetMagndB(K4), 0.01)
+            Assert.Equal(-2.0, Eq.PostEqMagndB(K8), 0.01)
+            Assert.InRange(Eq.AeqMagnCorr.AutoFreqL, 1, 299)
         Finally
             Eq.Close()
         End Try
