@@ -614,7 +614,6 @@ Public Class Audio
 		Dim mSample		As Single
 		Dim fr			As Int32
 		Dim nr			As Int32
-		Dim ch			As Int32
 
 		' Get block of input samples and store them into big buffer for input stream (reader and writer must be synchronised)
 		Marshal.Copy(input, cInpBuf, cInpBufWritePtr, NrInpCh * frameCount)
