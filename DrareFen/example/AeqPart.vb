@@ -8,14 +8,14 @@ Module AeqPart
         Dim Done As New Threading.AutoResetEvent(False)
         AddHandler Eq.DataAvailable, Sub() Done.Set()
 
-        ' J7: impulse response -> magnitude and phase.
+        ' Impulse response -> magnitude and phase.
         Dim Freq() As Double = Nothing, MagndB() As Double = Nothing, PhaseDeg() As Double = Nothing
         Eq.ConvertMeasure(Ir, Freq, MagndB, PhaseDeg, 48000)
         Dim Peak As Integer = Array.IndexOf(MagndB, MagndB.Max())
         Console.WriteLine("ConvertMeasure: {0} samples -> {1} points {2:F3} Hz apart, peak {3:F2} dB at {4:F1} Hz",
                           Ir.Length, Freq.Length, Freq(1), MagndB(Peak), Freq(Peak))
 
-        ' J8: preview of the cut window and the smoothing.
+        ' Preview of the cut window and the smoothing.
         Dim P As New AeqParams
         Dim IrCut() As Double = Nothing, IrCutdB() As Double = Nothing, VFreq() As Double = Nothing
         Dim VFreqLog() As Double = Nothing, VMagndB() As Double = Nothing, VPhase() As Double = Nothing
@@ -27,7 +27,7 @@ Module AeqPart
         Console.WriteLine("VerifyMeasure: cut {0} samples, {1} points; at {2:F0} Hz {3:F2} dB, smoothed {4:F2} dB",
                           IrCut.Length, VFreq.Length, VFreq(K), VMagndB(K), VSMagndB(K))
 
-        ' J9: import the measure with the default settings and wait for the worker.
+        ' Import the measure with the default settings and wait for the worker.
         Eq.Init(P)
         Eq.ImportMeasure(Freq, MagndB, PhaseDeg)
         If Not Done.WaitOne(60000) Then Console.WriteLine("no DataAvailable") : Eq.Close() : Return
@@ -43,7 +43,7 @@ Module AeqPart
         Next
         PrintCurves(Eq)
 
-        ' J10: a +3 dB target bell at 4 kHz, then the recomputed correction.
+        ' A +3 dB target bell at 4 kHz, then the recomputed correction.
         Dim Target As New AeqTargetParams
         Target.AddPeq(New PeqParams With {.Freq = 4000, .Gain = 3, .Q = 2})
         Eq.SetTarget(Target)
@@ -51,7 +51,7 @@ Module AeqPart
         Console.WriteLine("SetTarget (+3 dB bell at 4 kHz):")
         PrintCurves(Eq)
 
-        ' J11: display buffers from those results.
+        ' Display buffers from those results.
         Dim XdB(Eq.XIrCutAeq.Length - 1), XTime(Eq.XIrCutAeq.Length - 1) As Double
         Eq.ComputedBBuffer(Eq.XIrCutAeq, XdB)
         Eq.ComputeTimeBuffer(XTime, Eq.XIrCutAeqTime(0))

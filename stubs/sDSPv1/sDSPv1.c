@@ -1,7 +1,7 @@
 /*
  * sDSPv1.c: a stand-in for the native DSP library sDSPv1.dll, which the project does not have.
- * It is written from the callers' contracts (the DllImport declarations in mDSP.vb, their callers,
- * and the shared CONTRACTS.md) and holds only the functions the VB code calls.
+ * It is written from its callers (the DllImport declarations in mDSP.vb and the code that calls
+ * them) and holds only the functions the VB code calls.
  *
  * Conventions: spectra are interleaved re,im; the forward FFT is unscaled and the inverse scales
  * by 1/N; phase is in radians; dB is 20*log10|x| with |x| floored at 1e-15 (-300 dB).
@@ -154,7 +154,7 @@ static double bell_db(const biquad *c, double s2)
     return 10.0 * log10(n / d);
 }
 
-/* Q index -> Q (CONTRACTS.md 6.1) and gain index -> dB (6.2). */
+/* Q index -> Q and gain index -> dB. */
 static double q_of_index(int q) { return 0.5 * pow(2.0, q / 12.0); }
 static double db_of_index(int g) { return 0.5 * (g - 30); }
 

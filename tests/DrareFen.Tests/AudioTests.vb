@@ -48,7 +48,7 @@ Public Class AudioTests
     End Function
 
     <Fact>
-    Public Sub J1_InitRefusesAWrongSeedAndCloseEndsTheSession()
+    Public Sub InitRefusesAWrongSeedAndCloseEndsTheSession()
         Dim Snd As New Audio
         Assert.Equal(1, Snd.Init(Seed.Value + 1))
         Assert.Equal(0, Snd.Close())
@@ -60,7 +60,7 @@ Public Class AudioTests
     End Sub
 
     <Fact>
-    Public Sub J2_DriversDevicesAndChannelsOfTheDevice()
+    Public Sub DriversDevicesAndChannelsOfTheDevice()
         Dim Snd As New Audio
         Snd.Init(Seed.Value)
         Try
@@ -87,7 +87,7 @@ Public Class AudioTests
     ' and the played sine must run on across every block and every turn of both rings. The first
     ' 12 blocks hold the device's latency and the generator's fade-in.
     <Fact>
-    Public Sub J3_StreamPlaysTheGeneratorWithoutAGapAndStopsTwice()
+    Public Sub StreamPlaysTheGeneratorWithoutAGapAndStopsTwice()
         Dim Snd As Audio = Open(256, 1000)
         Dim Played As New List(Of Single)
         Try
@@ -111,7 +111,7 @@ Public Class AudioTests
 
     ' Each input channel reads what its cable carries: with channel 2's pulled it hears silence.
     <Fact>
-    Public Sub J3_EachInputChannelIsWhatItsCableCarries()
+    Public Sub EachInputChannelIsWhatItsCableCarries()
         Dim Snd As Audio = Open(1024, 1000)
         Dim Peak() As Single = Nothing
         Try
@@ -127,7 +127,7 @@ Public Class AudioTests
     End Sub
 
     <Fact>
-    Public Sub J4_SpectrumOfASinePeaksAtItsFrequency()
+    Public Sub SpectrumOfASinePeaksAtItsFrequency()
         Dim Snd As Audio = Open(1024, 1000)
         Snd.fftLen = 4096
         Dim dB() As Double = Nothing, Freq() As Double = Nothing
@@ -147,7 +147,7 @@ Public Class AudioTests
     ' 1150 Hz lies in the 1/3-octave band centred on 1260 Hz (18) and the 1/12-octave one on
     ' 1122 Hz (70); a plot with no banding keeps one value.
     <Fact>
-    Public Sub J5_TheBandHoldingASineIsTheLoudest()
+    Public Sub TheBandHoldingASineIsTheLoudest()
         Dim Snd As Audio = Open(1024, 1150)
         Snd.SetPsdBanding(0, 1)
         Snd.SetPsdBanding(2, 3)
@@ -166,7 +166,7 @@ Public Class AudioTests
     End Sub
 
     <Fact>
-    Public Sub J6_GeneratorPlaysTheChosenTypeAtItsLevelAndMutes()
+    Public Sub GeneratorPlaysTheChosenTypeAtItsLevelAndMutes()
         Dim Gen As Generator = New Audio().Generator
         Gen.Type = Generator.GEN_TYPE_DUALTONE
         Gen.DualToneGenInit(500, 4000, -6, -12)
