@@ -41,8 +41,8 @@ Imports System.Runtime.InteropServices
     Private PinkPeriodicNoiseGen As PinkPeriodicNoiseGenerator = New PinkPeriodicNoiseGenerator
     Private CEA2010Gen As CEA2010Generator = New CEA2010Generator
 
-    Private _State As Integer = 0
-    Private _Type As Integer = 6
+    Private _State As Integer = GEN_STATE_STOPPED
+    Private _Type As Integer = GEN_TYPE_PINK_NOISE
     Private _Fs As Double = 48000.0
     Private _LeveldB As Double = -20
     Private _Mute As Boolean = False
@@ -1299,21 +1299,21 @@ Imports System.Runtime.InteropServices
             End Select
 
             If ParamsChanged Then
-                Delta = ActualGain      'fade-out; and fade-in if gain increases
+                CurrentGain = ActualGain      'fade-out; and fade-in if gain increases
                 ' A ramp steps 0.001 per sample over 1000 samples, which takes a gain of 1.0 to
                 ' zero or back up to 1.0. With the default -20 dB, ActualGain is 0.1: the fade-out
                 ' reaches zero after 100 samples, the block stays silent for 900 more, and the
                 ' fade-in regains 0.1 over the next 100.
                 ramp1 = 1000
                 ramp2 = 1000
-                CurrentGain = 0.001
+                Delta = 0.001
                 ' Blocks under 2048 samples use 500-sample ramps at twice the step, and blocks
                 ' under 1000 ramps of half the block. Both ramps then fit in the block, and a gain
                 ' of 1.0 still reaches zero.
                 If NrSamples < 2048 Then
                     ramp1 = Math.Min(500, NrSamples \ 2)
                     ramp2 = ramp1
-                    CurrentGain = 1.0 / ramp1
+                    Delta = 1.0 / ramp1
                 End If
                 Select Case ActualType
                     Case GEN_TYPE_SINE
@@ -1354,19 +1354,19 @@ Imports System.Runtime.InteropServices
                         CEA2010Gen.GetSamples(Samples, Offset + ramp1, NrSamples - ramp1)
                 End Select
 
-                ' Delta starts at ActualGain and is clamped at 0. A lower gain therefore reaches
+                ' CurrentGain starts at ActualGain and is clamped at 0. A lower gain therefore reaches
                 ' silence sooner and stays there for the rest of ramp1.
                 For i = 0 To ramp1 - 1
-                    Delta -= CurrentGain
-                    If Delta < 0.0 Then Delta = 0.0
-                    Samples(i + Offset) *= Delta
+                    CurrentGain -= Delta
+                    If CurrentGain < 0.0 Then CurrentGain = 0.0
+                    Samples(i + Offset) *= CurrentGain
                 Next
                 ' The fade-in starts from wherever the fade-out stopped, 0 for gains up to 1.0,
                 ' and is capped at ActualGain.
                 For i = ramp1 To ramp1 + ramp2 - 1
-                    Delta += CurrentGain
-                    If Delta > ActualGain Then Delta = ActualGain
-                    Samples(i + Offset) *= Delta
+                    CurrentGain += Delta
+                    If CurrentGain > ActualGain Then CurrentGain = ActualGain
+                    Samples(i + Offset) *= CurrentGain
                 Next
                 ' ActualGain is not moved toward TargetGain in this branch. A level or mute change
                 ' made at the same moment is applied on a later call.
@@ -1601,14 +1601,14 @@ Imports System.Runtime.InteropServices
         Private _DutyCycle As Double = 50
 
         Private SamplesCounter As Long = 0
-        Private d1 As Double = _DutyCycle * 0.01
+        Private DutyFraction As Double = _DutyCycle * 0.01
         Private Ratio As Double = _Freq / _Fs
 
         Sub Init(Freq As Double, DutyCycle As Double, SampleRate As Double)
             _Freq = Freq
             _DutyCycle = DutyCycle
             _Fs = SampleRate
-            d1 = _DutyCycle * 0.01
+            DutyFraction = _DutyCycle * 0.01
             Ratio = _Freq / _Fs
             Restart()
         End Sub
@@ -1657,15 +1657,15 @@ Imports System.Runtime.InteropServices
 
 
         Function GetSamples(ByRef Samples() As Double, Offset As Integer, NrSamples As Integer) As Integer
-            Dim i As Double
+            Dim Phase As Double
             Dim j As Integer
 
             For j = 0 To NrSamples - 1
                 ' The fractional part of index * Freq / Fs is the position within the period, from
                 ' 0 up to but not including 1. At 300 Hz and 48 kHz a period is 160 samples, and
                 ' 50 % gives 80 samples high and 80 low.
-                i = (SamplesCounter + j) * Ratio - Math.Floor((SamplesCounter + j) * Ratio)
-                If i < d1 Then
+                Phase = (SamplesCounter + j) * Ratio - Math.Floor((SamplesCounter + j) * Ratio)
+                If Phase < DutyFraction Then
                     Samples(j + Offset) = 1.0
                 Else
                     Samples(j + Offset) = -1.0
@@ -2495,8 +2495,8 @@ Imports System.Runtime.InteropServices
         Private Sub Generate()
             ' The filters are designed whether or not band limiting is on, so turning it on later
             ' needs no redesign.
-            mIIR.FilterGenDFII(LowPassFilter, 1, _FreqH, 0.707, 0.0, _Fs)
-            mIIR.FilterGenDFII(HighPassFilter, 0, _FreqL, 0.707, 0.0, _Fs)
+            mIIR.FilterGenDFII(LowPassFilter, mIIR.IIR_TYPE_LOWPASS_Q, _FreqH, 0.707, 0.0, _Fs)
+            mIIR.FilterGenDFII(HighPassFilter, mIIR.IIR_TYPE_HIGHPASS_Q, _FreqL, 0.707, 0.0, _Fs)
         End Sub
 
     End Class
@@ -2645,8 +2645,8 @@ Imports System.Runtime.InteropServices
 
 
         Private Sub Generate()
-            mIIR.FilterGenDFII(LowPassFilter, 1, _FreqH, 0.707, 0.0, _Fs)
-            mIIR.FilterGenDFII(HighPassFilter, 0, _FreqL, 0.707, 0.0, _Fs)
+            mIIR.FilterGenDFII(LowPassFilter, mIIR.IIR_TYPE_LOWPASS_Q, _FreqH, 0.707, 0.0, _Fs)
+            mIIR.FilterGenDFII(HighPassFilter, mIIR.IIR_TYPE_HIGHPASS_Q, _FreqL, 0.707, 0.0, _Fs)
         End Sub
 
     End Class
@@ -3042,7 +3042,7 @@ Imports System.Runtime.InteropServices
 
             Dim ifftFromFreqL, ifftToFreqH, ifftBinCnt As Integer
             Dim spectrum(0 To 2 * _fftLen - 1) As Double
-            Dim Theta, Abs, Max, Value As Double
+            Dim Theta, Magnitude, Max, Value As Double
             Dim i As Integer
             Dim Rnd As Random
             Dim sFFT() As Double
@@ -3063,16 +3063,16 @@ Imports System.Runtime.InteropServices
                     Theta = -4 * Math.PI * Rnd.NextDouble
                     ' Bin i lies at f = i * Fs / fftLen, so this is sqrt(20 / f): 1 at and below
                     ' 20 Hz, then falling 3 dB per octave, e.g. 0.1 at 2000 Hz.
-                    Abs = Math.Sqrt(20 * _fftLen / (i * _Fs))
-                    If Abs > 1.0 Then Abs = 1.0
+                    Magnitude = Math.Sqrt(20 * _fftLen / (i * _Fs))
+                    If Magnitude > 1.0 Then Magnitude = 1.0
                     If i < ifftFromFreqL Or i > ifftToFreqH Then
                         spectrum(2 * i) = 0.0
                         spectrum(2 * i + 1) = 0.0
                         spectrum(2 * (_fftLen - i)) = 0.0
                         spectrum(2 * (_fftLen - i) + 1) = 0.0
                     Else
-                        spectrum(2 * i) = Abs * Math.Cos(Theta)
-                        spectrum(2 * i + 1) = Abs * Math.Sin(Theta)
+                        spectrum(2 * i) = Magnitude * Math.Cos(Theta)
+                        spectrum(2 * i + 1) = Magnitude * Math.Sin(Theta)
                         spectrum(2 * (_fftLen - i)) = spectrum(2 * i)
                         spectrum(2 * (_fftLen - i) + 1) = -spectrum(2 * i + 1)
                     End If
@@ -3107,16 +3107,16 @@ Imports System.Runtime.InteropServices
             spectrum(_fftLen + 1) = 0.0
             For i = 1 To ifftBinCnt - 1
                 Theta = -4 * Math.PI * Rnd.NextDouble
-                Abs = Math.Sqrt(20 * _fftLen / (i * _Fs))
-                If Abs > 1.0 Then Abs = 1.0
+                Magnitude = Math.Sqrt(20 * _fftLen / (i * _Fs))
+                If Magnitude > 1.0 Then Magnitude = 1.0
                 If i < ifftFromFreqL Or i > ifftToFreqH Then
                     spectrum(2 * i) = 0.0
                     spectrum(2 * i + 1) = 0.0
                     spectrum(2 * (_fftLen - i)) = 0.0
                     spectrum(2 * (_fftLen - i) + 1) = 0.0
                 Else
-                    spectrum(2 * i) = Abs * Math.Cos(Theta)
-                    spectrum(2 * i + 1) = Abs * Math.Sin(Theta)
+                    spectrum(2 * i) = Magnitude * Math.Cos(Theta)
+                    spectrum(2 * i + 1) = Magnitude * Math.Sin(Theta)
                     spectrum(2 * (_fftLen - i)) = spectrum(2 * i)
                     spectrum(2 * (_fftLen - i) + 1) = -spectrum(2 * i + 1)
                 End If
@@ -3275,20 +3275,20 @@ Imports System.Runtime.InteropServices
 
         Private Sub Generate()
 
-            Dim NrCycles As Double = 6.5
-            Dim ampDC As Double = 1.0 / NrCycles
+            Dim BurstPeriods As Double = 6.5
+            Dim EnvelopeRatio As Double = 1.0 / BurstPeriods
             Dim i As Integer
             ' At 63 Hz and 48 kHz this is 6.5 * 48000 / 63, about 4952.4, giving 4952 samples or
             ' about 103.2 ms.
-            Dim CeaLen As Integer = CInt(6.5 * _Fs / _Freq)
-            Dim Rampfn(0 To CeaLen - 1)
-            Dim f0 As Double = 2 * Math.PI * _Freq / _Fs
+            Dim CeaLen As Integer = CInt(BurstPeriods * _Fs / _Freq)
+            Dim BurstData(0 To CeaLen - 1) As Double
+            Dim W0 As Double = 2 * Math.PI * _Freq / _Fs
 
             For i = 0 To CeaLen - 1
-                ' The envelope 0.5 * (1 - cos(i * f0 / 6.5)) completes one cosine period over the
+                ' The envelope 0.5 * (1 - cos(i * W0 / 6.5)) completes one cosine period over the
                 ' 6.5 tone periods. It starts at 0, peaks at 1 mid-burst and returns to 0 at the
                 ' end, so the burst begins and ends without a step.
-                Rampfn(i) = 0.5 * (1.0 - Math.Cos(i * f0 * ampDC)) * Math.Sin(i * f0)
+                BurstData(i) = 0.5 * (1.0 - Math.Cos(i * W0 * EnvelopeRatio)) * Math.Sin(i * W0)
             Next
 
             ' The cycle is never shorter than the burst. With the default 1000 ms at 48 kHz the
@@ -3300,7 +3300,7 @@ Imports System.Runtime.InteropServices
             ReDim CeaBuffer(0 To CycleLength - 1)
 
             For i = 0 To CeaLen - 1
-                CeaBuffer(i) = Rampfn(i)
+                CeaBuffer(i) = BurstData(i)
             Next
             For i = CeaLen To CycleLength - 1
                 CeaBuffer(i) = 0.0
