@@ -17,8 +17,8 @@ Imports System.Runtime.InteropServices
     Public _AeqPhaseCorr As New AeqCorrParams
     Public _AeqFir As New AeqFirParams
     Public _AeqIir As New AeqIirParams
-    Private _AeqMode As Integer = 0
-    Private _AeqType As Integer = 0
+    Private _AeqMode As Integer = AEQ.AEQ_MODE_ROOM
+    Private _AeqType As Integer = AEQ.AEQ_TYPE_FIR
     ''' <summary>
     ''' No limit is applied here, unlike the ±15 clamp on the AeqIirParams filter gains.
     ''' </summary>
@@ -352,7 +352,7 @@ End Class
     Public _Peq(-1) As PeqParams
     Private _IsTableChanged As Boolean = True
     Private _Level As Double = 0.0
-    Private _Type As Integer = 0
+    Private _Type As Integer = AEQ.AEQ_TARGET_TYPE_FLAT
 
     ''' <summary>
     ''' Starts True. Changing Level, Type, the arrays or the Peq list does not set it, so code
@@ -842,7 +842,7 @@ End Class
     ''' </summary>
     Public MagndB(0) As Double
     Private _IsChanged As Boolean = True
-    Private _Type As Integer = 0
+    Private _Type As Integer = AEQ.PEQ_TYPE_BELL
     Private _Freq As Double = 1000.0
     Private _Gain As Double = 0.0
     Private _Q As Double = 0.5
