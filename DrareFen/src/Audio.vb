@@ -202,13 +202,13 @@ Public Class Audio
 			Dim NrAudioDrivers		As Int32
 			Dim DefaultDeviceId		As Int32
 			Dim i					As Int32
-			Dim a					As PaHostApiInfo
+			Dim HostApiInfo			As PaHostApiInfo
 			NrAudioDrivers = Pa_GetHostApiCount()
 			If (AudioDriverId < 0) Or (AudioDriverId >= NrAudioDrivers) Then Return (0)
 			DefaultDeviceId = Pa_GetDefaultInputDevice()
-			a = Pa_GetHostApiInfo(AudioDriverId)
+			HostApiInfo = Pa_GetHostApiInfo(AudioDriverId)
 			' First check if default device belongs to this host api
-			For i=0 To (a.deviceCount-1)
+			For i=0 To (HostApiInfo.deviceCount-1)
 				If (Pa_HostApiDeviceIndexToDeviceIndex(AudioDriverId, i) = DefaultDeviceId) Then
 					DefaultInputDeviceId = DefaultDeviceId
 					Exit Property
@@ -216,8 +216,8 @@ Public Class Audio
 			Next
 
 			' Return 1st device with available input channels
-			a = Pa_GetHostApiInfo(AudioDriverId)
-			For i=0 To (a.deviceCount-1)
+			HostApiInfo = Pa_GetHostApiInfo(AudioDriverId)
+			For i=0 To (HostApiInfo.deviceCount-1)
 				If (GetDeviceInfo(Pa_HostApiDeviceIndexToDeviceIndex(AudioDriverId, i)).maxInputChannels > 0) Then
 					DefaultInputDeviceId = Pa_HostApiDeviceIndexToDeviceIndex(AudioDriverId, i)
 					Exit Property
@@ -234,13 +234,13 @@ Public Class Audio
 			Dim NrAudioDrivers		As Int32
 			Dim DefaultDeviceId		As Int32
 			Dim i					As Int32
-			Dim a					As PaHostApiInfo
+			Dim HostApiInfo			As PaHostApiInfo
 			NrAudioDrivers = Pa_GetHostApiCount()
 			If (AudioDriverId < 0) Or (AudioDriverId >= NrAudioDrivers) Then Return (0)
 			DefaultDeviceId = Pa_GetDefaultOutputDevice()
-			a = Pa_GetHostApiInfo(AudioDriverId)
+			HostApiInfo = Pa_GetHostApiInfo(AudioDriverId)
 			' First check if default device belongs to this host api
-			For i=0 To (a.deviceCount-1)
+			For i=0 To (HostApiInfo.deviceCount-1)
 				If (Pa_HostApiDeviceIndexToDeviceIndex(AudioDriverId, i) = DefaultDeviceId) Then
 					DefaultOutputDeviceId = DefaultDeviceId
 					Exit Property
@@ -248,8 +248,8 @@ Public Class Audio
 			Next
 
 			' Return 1st device with available output channels
-			a = Pa_GetHostApiInfo(AudioDriverId)
-			For i=0 To (a.deviceCount-1)
+			HostApiInfo = Pa_GetHostApiInfo(AudioDriverId)
+			For i=0 To (HostApiInfo.deviceCount-1)
 				If (GetDeviceInfo(Pa_HostApiDeviceIndexToDeviceIndex(AudioDriverId, i)).maxOutputChannels > 0) Then
 					DefaultOutputDeviceId = Pa_HostApiDeviceIndexToDeviceIndex(AudioDriverId, i)
 					Exit Property
@@ -314,7 +314,7 @@ Public Class Audio
 			Dim NrDevices	As Int32
 			Dim NrChannels	As Int32
 			Dim info		As PaDeviceInfo
-			Dim error1		As PaError
+			Dim retVal		As PaError
 			NrDevices = Pa_GetDeviceCount()
 			If (DeviceId < 0) Or (DeviceId >= NrDevices) Then Return ("")
 			info = GetDeviceInfo(DeviceId)
@@ -332,15 +332,15 @@ Public Class Audio
 			If (info.hostApi = Pa_HostApiTypeIdToHostApiIndex(PaHostApiTypeId.paASIO)) Then
 				Dim chName As IntPtr
 				If (InOut = 0) Then
-					error1 = PaAsio_GetInputChannelName(DeviceId, ChannelIdx, chName)
-					If (error1 = PaError.paNoError) Then
+					retVal = PaAsio_GetInputChannelName(DeviceId, ChannelIdx, chName)
+					If (retVal = PaError.paNoError) Then
 						Return (Marshal.PtrToStringAnsi(chName))
 					Else
 						Return (ChannelIdx + 1)
 					End If
 				Else
-					error1 = PaAsio_GetOutputChannelName(DeviceId, ChannelIdx, chName)
-					If (error1 = PaError.paNoError) Then
+					retVal = PaAsio_GetOutputChannelName(DeviceId, ChannelIdx, chName)
+					If (retVal = PaError.paNoError) Then
 						Return (Marshal.PtrToStringAnsi(chName))
 					Else
 						Return (ChannelIdx + 1)
@@ -362,7 +362,7 @@ Public Class Audio
 	Public Function IsDeviceAvailable(ByVal DriverName As String, ByVal DeviceName As String, ByVal NrChannels As Int32, ByVal InOut As Int32) As Int32 Implements _Audio.IsDeviceAvailable
 
 		Dim DriverIdx	As Int32
-		Dim DeviceIdx	As Int32
+		Dim NrDevChannels	As Int32
 		Dim NrDevices	As Int32
 		Dim Info		As PaDeviceInfo
 		Dim Nr			As Int32
@@ -382,9 +382,9 @@ Public Class Audio
 			Info = GetDeviceInfo(Nr)
 			' Here InOut above 0 means output, and 0 or a negative value means input. A match
 			' needs the exact channel count and the driver as well as the name.
-			DeviceIdx = Info.maxInputChannels
-			If (InOut > 0) Then DeviceIdx = Info.maxOutputChannels
-			If ((Info.name = DeviceName) And (DeviceIdx = NrChannels) And (Info.hostApi = DriverIdx)) Then
+			NrDevChannels = Info.maxInputChannels
+			If (InOut > 0) Then NrDevChannels = Info.maxOutputChannels
+			If ((Info.name = DeviceName) And (NrDevChannels = NrChannels) And (Info.hostApi = DriverIdx)) Then
 				IsDeviceAvailable = 1
 				Exit Function
 			End If
@@ -514,7 +514,7 @@ Public Class Audio
 
 		Dim InpPars		As PaStreamParameters
 		Dim OutPars		As PaStreamParameters
-		Dim error1		As PaError
+		Dim retVal		As PaError
 		Dim Unused		As IntPtr
 
 		' Setup audio buffers
@@ -565,19 +565,19 @@ Public Class Audio
 		' The stream is opened with FrameSize frames per callback, which the ring arithmetic
 		' relies on. AudioCallbackPtr must stay referenced while the stream is open, because
 		' native code holds only a function pointer to it.
-		error1 = Pa_OpenStream(Stream, InpPars, OutPars, Fs, FrameSize, PaStreamFlags.paClipOff, AudioCallbackPtr, Unused)
+		retVal = Pa_OpenStream(Stream, InpPars, OutPars, Fs, FrameSize, PaStreamFlags.paClipOff, AudioCallbackPtr, Unused)
 
-		If (error1 = PaError.paNoError) Then
-			error1 = Pa_StartStream(Stream)
+		If (retVal = PaError.paNoError) Then
+			retVal = Pa_StartStream(Stream)
 		End If
 
 		' The worker threads are already running at this point, so a failed open or start must
 		' still stop and join them.
-		If (error1 <> PaError.paNoError) Then
+		If (retVal <> PaError.paNoError) Then
 			StopStream()
 		End If
 
-		StartStream = error1
+		StartStream = retVal
 
 	End Function
 

@@ -668,32 +668,32 @@ InnerLoopEnd:
             ' The decoder delivers interleaved 16-bit stereo, so each frame takes 4 bytes and
             ' param2 counts bytes. For example, 4096 bytes gives 1024 frames and 2048 Short
             ' values.
-            Dim Samples As Integer = param2 \ 4                     ' # of decoded samples
+            Dim NrSamples As Integer = param2 \ 4                     ' # of decoded samples
 
             ' Support de-interleaved format
-            Dim DataBufferL(2 * Samples - 1) As Short
+            Dim DataBufferLR(2 * NrSamples - 1) As Short
             ' The copy happens before the overflow check. A block that would run past the end of
             ' _TrackSamples is dropped whole, and the counter does not advance.
-            Runtime.InteropServices.Marshal.Copy(ptr, DataBufferL, 0, 2 * Samples)
+            Runtime.InteropServices.Marshal.Copy(ptr, DataBufferLR, 0, 2 * NrSamples)
 
             ' Check if the track buffer is too small
-            If _DecSamplesCounter + Samples > _TrackLengthSamples Then
+            If _DecSamplesCounter + NrSamples > _TrackLengthSamples Then
 
                 ' Exit imediately and don't process the current block of data
                 GoTo FunctionEnd
 
             End If
 
-            For n As Integer = 0 To Samples - 1
+            For n As Integer = 0 To NrSamples - 1
                 ' Left and right are averaged and scaled to about -1.0 to +1.0. For example, L = R
                 ' = 16384 gives (32768) * 0.5 / 32768 = 0.5. CDbl keeps the sum from overflowing
                 ' Short.
-                _TrackSamples(_DecSamplesCounter + n) = CSng((CDbl(DataBufferL(2 * n)) + _
-                DataBufferL(2 * n + 1)) * (0.5 / 32768.0))
+                _TrackSamples(_DecSamplesCounter + n) = CSng((CDbl(DataBufferLR(2 * n)) + _
+                DataBufferLR(2 * n + 1)) * (0.5 / 32768.0))
             Next n
 
             ' Update the decoded samples counter
-            _DecSamplesCounter += Samples
+            _DecSamplesCounter += NrSamples
 
         End If
 

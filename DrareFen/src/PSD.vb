@@ -104,7 +104,7 @@ Friend Class PSD
         Dim Available As Integer
         Dim fBuf() As Double
         Dim N As Integer
-        Dim a As Double
+        Dim BinWidth As Double
 
         ' Check the FFT length
         If (Params.fftLen <> _fftLen) Then
@@ -138,9 +138,9 @@ Friend Class PSD
                 SpectrumPeakdB(i) = -1000.0#
             Next
             ' Bin spacing is Fs / fftLen, for example 48000 / 1024 = 46.875 Hz.
-            a = _Fs / _fftLen
+            BinWidth = _Fs / _fftLen
             For i As Integer = 0 To _fftLen \ 2
-                SpectrumFreq(i) = i * a
+                SpectrumFreq(i) = i * BinWidth
             Next
             ComputeWindow()
 
@@ -154,9 +154,9 @@ Friend Class PSD
 
             NrAvg = CInt(_AvgTimeMs * 0.001 * _Fs / _frameLen)
             PeakHoldFrames = CInt(_PeakHoldTimeMs * 0.001 * _Fs / _frameLen)
-            a = _Fs / _fftLen
+            BinWidth = _Fs / _fftLen
             For i As Integer = 0 To _fftLen \ 2
-                SpectrumFreq(i) = i * a
+                SpectrumFreq(i) = i * BinWidth
             Next
         Else
             ' Here only the window or the hold and averaging times changed, and the counters
@@ -247,7 +247,7 @@ Friend Class PSD
         ' lower edge up to its upper one (the nearest bin when none falls inside), divided by the
         ' window's noise bandwidth so a full-scale sine reads 0 dB in its band. Averaging and peak
         ' hold work per plot as for the spectrum; a new banding starts the plot afresh.
-        a = _Fs / _fftLen
+        BinWidth = _Fs / _fftLen
         For p As Integer = 0 To 2
             Dim Bnd As eBanding = Params.Banding(p)
             Dim Nb As Integer = 0
@@ -267,10 +267,10 @@ Friend Class PSD
             Dim Band(10 * Nb) As Double
             For k As Integer = 0 To 10 * Nb
                 Dim fc As Double = 1000.0# * 2.0# ^ (k / Nb - 17.0# / 3.0#)
-                Dim j1 As Integer = CInt(Min(Ceiling(fc * 2.0# ^ (-0.5# / Nb) / a), _fftLen \ 2 + 1))
-                Dim j2 As Integer = CInt(Min(Ceiling(fc * 2.0# ^ (0.5# / Nb) / a), _fftLen \ 2 + 1)) - 1
+                Dim j1 As Integer = CInt(Min(Ceiling(fc * 2.0# ^ (-0.5# / Nb) / BinWidth), _fftLen \ 2 + 1))
+                Dim j2 As Integer = CInt(Min(Ceiling(fc * 2.0# ^ (0.5# / Nb) / BinWidth), _fftLen \ 2 + 1)) - 1
                 If (j2 < j1) Then
-                    j1 = CInt(Min(Round(fc / a), _fftLen \ 2))
+                    j1 = CInt(Min(Round(fc / BinWidth), _fftLen \ 2))
                     j2 = j1
                 End If
                 For j As Integer = j1 To j2
@@ -291,7 +291,7 @@ Friend Class PSD
     ''' has its own peak and average traces and its own hold and average counters.
     ''' </summary>
     Private Sub HoldAndAverage(ByVal Frame() As Double, ByVal PeakdB() As Double, ByVal AvgdB() As Double, ByRef HoldCount As Integer, ByRef Count As Integer)
-        Dim ToDo As Double
+        Dim Weight As Double
 
         ' Copy to the peak hold if enabled
         If (_PeakHoldEnable) Then
@@ -338,10 +338,10 @@ Friend Class PSD
             If Count < NrAvg Then
                 Count = Count + 1
             End If
-            ToDo = 1.0# / Count
+            Weight = 1.0# / Count
             For i As Integer = 0 To Frame.Length - 1
                 AvgdB(i) = AvgdB(i) + _
-                    (Frame(i) - AvgdB(i)) * ToDo
+                    (Frame(i) - AvgdB(i)) * Weight
             Next
         Else
             System.Buffer.BlockCopy( _
