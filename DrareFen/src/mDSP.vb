@@ -210,7 +210,7 @@ Module mDSP
     ''' both back. The function result is a separate value.
     ''' </summary>
     <DllImport("sDSPv1.dll", CallingConvention:=CallingConvention.Cdecl)>
-    Public Function fdAeqIirFindBellFreq(Freq() As Double, TargetMagndB() As Double, ByRef FreqIdx1 As Integer, ByRef FreqIdx2 As Integer, ByVal _IrCutExtFreqLen As Integer) As Integer
+    Public Function fdAeqIirFindBellFreq(Freq() As Double, TargetMagndB() As Double, ByRef FreqIdx1 As Integer, ByRef FreqIdx2 As Integer, ByVal N As Integer) As Integer
     End Function
 
     ''' <summary>

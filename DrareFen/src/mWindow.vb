@@ -4,8 +4,8 @@ Option Explicit On
 Module mWindow
 
     ''' <summary>
-    ''' The Select in WindowGen matches on the numbers shown beside each member, so reordering or
-    ''' inserting members changes which shape each value selects.
+    ''' Callers pass the numbers shown beside each member, so reordering or inserting members
+    ''' changes which shape each value selects.
     ''' </summary>
     Enum eWindowType
         WT_RECT             ' 0
@@ -43,7 +43,7 @@ Module mWindow
             ' *****************************************************************
             ' * Rectangular (WP1=dummy param)
             ' *****************************************************************
-            Case 0
+            Case eWindowType.WT_RECT
                 ' Only the first half is set here; the folding loop copies the 1s into the second
                 ' half.
                 For m = 0 To N \ 2
@@ -54,7 +54,7 @@ Module mWindow
                 ' * Kaiser (WP1=Sidelob Attenuation dB)
                 ' * I0[pi a SQRT(1 - ( (2m+1-N)/(N-1) )^2 )] / I0[pi a]
                 ' *****************************************************************
-            Case 1
+            Case eWindowType.WT_KAISER
                 a = WParam
 
                 ' Beta comes from the attenuation in dB. For WParam = 80, i = 0.1102 * 71.3, about
@@ -77,7 +77,7 @@ Module mWindow
                 ' * Sinc Window (WP1=Alpha)
                 ' * (SINC(PI*(2n-(N-1))/N))^a
                 ' *****************************************************************
-            Case 2
+            Case eWindowType.WT_SINC
                 a = WParam
                 ' The exponent i is 0 for WParam of 21 or less, which turns every sample into 1, a
                 ' rectangular window. WParam = 80 gives i = 0.1102 * 31.3, about 3.449.
@@ -95,7 +95,7 @@ Module mWindow
                 ' *****************************************************************
                 ' * Sine Window (WP1 = Sine alpha coefficient)
                 ' *****************************************************************
-            Case 10
+            Case eWindowType.WT_SINE
                 a = WParam
                 ' The exponent uses different offsets here. WParam = 80 gives i = 0.1102 * 56.3,
                 ' about 6.204, and 21 or less gives 0, a rectangular window.
@@ -119,7 +119,7 @@ Module mWindow
                 ' * Hann Window (WP1=dummy param)
                 ' * 0.5 - 0.5 * COS(2*PI*(n+1)/N
                 ' *****************************************************************
-            Case 3
+            Case eWindowType.WT_HANN
                 For m = 0 To N \ 2
                     Win(m) = 0.5 - 0.5 * Math.Cos((m + 1) * 2.0# * Math.PI / j)
                 Next
@@ -128,7 +128,7 @@ Module mWindow
                 ' * Hamming Window (WP1=dummy param)
                 ' * (25/46) - (1 - (25/46)) * COS(2*PI*N/M)
                 ' *****************************************************************
-            Case 4
+            Case eWindowType.WT_HAMMING
                 For m = 0 To N \ 2
                     Win(m) = 0.54 - 0.46 * Math.Cos((m + 1) * 2.0# * Math.PI / j)
                 Next
@@ -137,7 +137,7 @@ Module mWindow
                 ' * Blackman Window (WP1=dummy param)
                 ' * 0.42 - 0.5 * COS(2*PI*(n+1)/M) + 0.08 * COS(4*PI*(n+1)/M)
                 ' ******************************************************************
-            Case 5
+            Case eWindowType.WT_BLACKMAN
                 For m = 0 To N \ 2
                     Win(m) = 0.42 - 0.5 * Math.Cos((m + 1) * 2.0# * Math.PI / j) + _
                                     0.08 * Math.Cos((m + 1) * 4.0# * Math.PI / j)
@@ -148,7 +148,7 @@ Module mWindow
                 ' * 0.35875 - 0.48829 * COS(2*PI*(n+1)/M) + 0.14128 * COS(4*PI*(n+1)/M)
                 ' *         - 0.01168 * COS(6*PI*(n+1)/M)
                 ' **************************************************************************
-            Case 6
+            Case eWindowType.WT_BLACKMAN_HARRIS
                 For m = 0 To N \ 2
                     Win(m) = 0.35875 - 0.48829 * Math.Cos((m + 1) * 2.0# * Math.PI / j) + 0.14128 * Math.Cos((m + 1) * 4.0# * Math.PI / j) - _
                                     0.01168 * Math.Cos((m + 1) * 6.0# * Math.PI / j)
@@ -160,7 +160,7 @@ Module mWindow
                 ' *           - 0.0106411 COS(6*PI*(n+1)/M)
                 ' * http://edoc.mpg.de/programs/twofact/original/node5.html
                 ' *******************************************************************************
-            Case 7
+            Case eWindowType.WT_BLACKMAN_NUTTALL
                 For m = 0 To N \ 2
                     Win(m) = 0.3635819 - 0.4891775 * Math.Cos((m + 1) * 2.0# * Math.PI / j) + 0.1365995 * Math.Cos((m + 1) * 4.0# * Math.PI / j) - _
                                 0.0106411 * Math.Cos((m + 1) * 6.0# * Math.PI / j)
@@ -172,7 +172,7 @@ Module mWindow
                 ' *           - 0.0126040 COS(6*PI*(n+1)/M)
                 ' * http://edoc.mpg.de/programs/twofact/original/node5.html
                 ' *******************************************************************************
-            Case 8
+            Case eWindowType.WT_NUTTALL
                 For m = 0 To N \ 2
                     Win(m) = 0.3557680 - 0.4873960 * Math.Cos((m + 1) * 2.0# * Math.PI / j) + 0.1442320 * Math.Cos((m + 1) * 4.0# * Math.PI / j) - _
                                 0.0126040 * Math.Cos((m + 1) * 6.0# * Math.PI / j)
@@ -184,7 +184,7 @@ Module mWindow
                 ' * 0.001 * COS(6*PI*(n+1)/M)
                 ' * http://edoc.mpg.de/programs/twofact/original/node5.html
                 ' ******************************************************************
-            Case 9
+            Case eWindowType.WT_KAISER_BESSEL
                 For m = 0 To N \ 2
                     Win(m) = 0.402 - 0.498 * Math.Cos((m + 1) * 2.0# * Math.PI / j) + 0.098 * Math.Cos((m + 1) * 4.0# * Math.PI / j) + _
                                 0.001 * Math.Cos((m + 1) * 6.0# * Math.PI / j)
@@ -194,7 +194,7 @@ Module mWindow
                 ' * Tukey Window (WP1=Fraction)
                 ' * 0.5 * (1 + COS(2*PI()*(n/(atr_fraction*(N-1)) - 0.5)))
                 ' *****************************************************************
-            Case 11
+            Case eWindowType.WT_TUKEY
                 a = WParam
 
                 For m = 0 To N \ 2
