@@ -472,42 +472,42 @@ Public Class AEQ
         Dim tIrCutFreq(), tIrCutFreqLog(), tIrCutFd() As Double
 
         'Unwindow measure
-        Dim tIrCutLedx, tIrCutReadx, tIrCutLen, t1, t2, tPeakIdx, t3 As Integer
+        Dim tIrCutNL, tIrCutNR, tIrCutLen, t1, t2, tPeakIdx, t3 As Integer
         tPeakIdx = FindPeakIdx(Ir, Ir.Length)
         If AeqMode = AEQ_MODE_ROOM Then
             If WParams.AutoEnable = True Then
                 ' Here window times are offsets from the peak, so a negative start gives samples
                 ' before it; -0.005 s at 48 kHz is 240 samples. IrCut_Update instead reads them on
                 ' _IrTime's axis.
-                tIrCutLedx = CInt(-WParams.RoomAutoStart * Fs)
-                tIrCutReadx = CInt(WParams.RoomAutoEnd * Fs)
+                tIrCutNL = CInt(-WParams.RoomAutoStart * Fs)
+                tIrCutNR = CInt(WParams.RoomAutoEnd * Fs)
             Else
-                tIrCutLedx = CInt(-WParams.RoomStart * Fs)
-                tIrCutReadx = CInt(WParams.RoomEnd * Fs)
+                tIrCutNL = CInt(-WParams.RoomStart * Fs)
+                tIrCutNR = CInt(WParams.RoomEnd * Fs)
             End If
         Else
             If WParams.AutoEnable = True Then
-                tIrCutLedx = CInt(-WParams.SpeakerAutoStart * Fs)
-                tIrCutReadx = CInt(WParams.SpeakerAutoEnd * Fs)
+                tIrCutNL = CInt(-WParams.SpeakerAutoStart * Fs)
+                tIrCutNR = CInt(WParams.SpeakerAutoEnd * Fs)
             Else
-                tIrCutLedx = CInt(-WParams.SpeakerStart * Fs)
-                tIrCutReadx = CInt(WParams.SpeakerEnd * Fs)
+                tIrCutNL = CInt(-WParams.SpeakerStart * Fs)
+                tIrCutNR = CInt(WParams.SpeakerEnd * Fs)
             End If
         End If
         ' The window length includes the peak sample; for example, 240 + 960 + 1 = 1201.
-        tIrCutLen = tIrCutLedx + tIrCutReadx + 1
+        tIrCutLen = tIrCutNL + tIrCutNR + 1
         ReDim IrCut(tIrCutLen - 1)
 
         Dim tLen As Integer = Ir.Length
         For t1 = 0 To tIrCutLen - 1
-            t2 = t1 + tPeakIdx - tIrCutLedx
+            t2 = t1 + tPeakIdx - tIrCutNL
             ' Samples that fall outside the input stay zero.
             If t2 >= 0 And t2 < tLen Then IrCut(t1) = Ir(t2)
         Next
         If WParams.AutoEnable = True Then
-            TukeyWin(IrCut, tIrCutLedx, tIrCutReadx, WParams.AutoTaper * 0.01)
+            TukeyWin(IrCut, tIrCutNL, tIrCutNR, WParams.AutoTaper * 0.01)
         Else
-            TukeyWin(IrCut, tIrCutLedx, tIrCutReadx, WParams.Taper * 0.01)
+            TukeyWin(IrCut, tIrCutNL, tIrCutNR, WParams.Taper * 0.01)
         End If
         ReDim IrCutdB(tIrCutLen - 1)
         LinTodB(IrCut, IrCutdB, tIrCutLen)
@@ -519,11 +519,11 @@ Public Class AEQ
         ReDim tAlignedIrCut(tIrCutFftLen - 1)
         ' Same layout as IrCut_Update: the peak is at index 0 and pre-peak samples wrap to the
         ' end.
-        For t1 = 0 To tIrCutLedx - 1
-            tAlignedIrCut(t1 + tIrCutFftLen - tIrCutLedx) = IrCut(t1)
+        For t1 = 0 To tIrCutNL - 1
+            tAlignedIrCut(t1 + tIrCutFftLen - tIrCutNL) = IrCut(t1)
         Next
-        For t1 = tIrCutLedx To tIrCutLen - 1
-            tAlignedIrCut(t1 - tIrCutLedx) = IrCut(t1)
+        For t1 = tIrCutNL To tIrCutLen - 1
+            tAlignedIrCut(t1 - tIrCutNL) = IrCut(t1)
         Next
         tIrCutFreq = GetFreqBuffer(tIrCutFftLen)
         tIrCutFreqLog = GetFreqLogBuffer(tIrCutFftLen)
@@ -594,19 +594,19 @@ Public Class AEQ
         'Raise start processing event
         RaiseEvent StartProcessing()
         'Create new impulse response
-        Dim tFftLen As Integer
+        Dim tSize As Integer
         SyncLock BgLock
             BgThreadRestartRequest = True
             ' Lengths come from Freq, and the staged copy replaces any earlier one not yet
             ' processed.
-            tFftLen = Freq.Length
-            dReDim(tExtIrFreq, tFftLen)
-            dReDim(tExtIrMagndB, tFftLen)
-            dReDim(tExtIrPhaseDeg, tFftLen)
+            tSize = Freq.Length
+            dReDim(tExtIrFreq, tSize)
+            dReDim(tExtIrMagndB, tSize)
+            dReDim(tExtIrPhaseDeg, tSize)
             ' BlockCopy counts bytes, 8 per Double.
-            Buffer.BlockCopy(Freq, 0, tExtIrFreq, 0, 8 * tFftLen)
-            Buffer.BlockCopy(MagndB, 0, tExtIrMagndB, 0, 8 * tFftLen)
-            Buffer.BlockCopy(PhaseDeg, 0, tExtIrPhaseDeg, 0, 8 * tFftLen)
+            Buffer.BlockCopy(Freq, 0, tExtIrFreq, 0, 8 * tSize)
+            Buffer.BlockCopy(MagndB, 0, tExtIrMagndB, 0, 8 * tSize)
+            Buffer.BlockCopy(PhaseDeg, 0, tExtIrPhaseDeg, 0, 8 * tSize)
             tExtIrChanged = True
         End SyncLock
 
@@ -787,16 +787,16 @@ Public Class AEQ
 
         SyncLock BgLock
             BgThreadRestartRequest = True
-            Dim t1, tOldPeq, tPeq As Integer
+            Dim t1, LOldPeq, LPeq As Integer
 
             If IsNothing(tPostEqParams.Peq) Then
-                tOldPeq = -1
+                LOldPeq = -1
             Else
-                tOldPeq = tPostEqParams.Peq.Length
+                LOldPeq = tPostEqParams.Peq.Length
             End If
-            tPeq = EParams.Peq.Length
-            If tPeq = tOldPeq Then
-                For t1 = 0 To tPeq - 1
+            LPeq = EParams.Peq.Length
+            If LPeq = LOldPeq Then
+                For t1 = 0 To LPeq - 1
                     tPostEqParams.Peq(t1).IsChanged = EParams.Peq(t1).IsChanged
                     tPostEqParams.Peq(t1).Type = EParams.Peq(t1).Type
                     tPostEqParams.Peq(t1).Freq = EParams.Peq(t1).Freq
@@ -805,8 +805,8 @@ Public Class AEQ
                     EParams.Peq(t1).IsChanged = False
                 Next t1
             Else
-                ReDim tPostEqParams._Peq(tPeq - 1)
-                For t1 = 0 To tPeq - 1
+                ReDim tPostEqParams._Peq(LPeq - 1)
+                For t1 = 0 To LPeq - 1
                     tPostEqParams.Peq(t1) = New PeqParams
                     tPostEqParams.Peq(t1).IsChanged = True
                     tPostEqParams.Peq(t1).Type = EParams.Peq(t1).Type
@@ -1978,28 +1978,28 @@ Public Class AEQ
     ''' </summary>
     Private Sub Ir_Update()
         'Compute fft length
-        Dim tIrFftLen, t1 As Integer
+        Dim tExtIrLen, t1 As Integer
         Dim tRes1, tRes2, tRes3, tTimeRes As Double
         Dim tUpdateImpulse As Boolean = False
-        tIrFftLen = ExtIrFreq.Length
-        t1 = (tIrFftLen - 1) * 2
+        tExtIrLen = ExtIrFreq.Length
+        t1 = (tExtIrLen - 1) * 2
         ' Spacing is sampled at the start, middle and end, and a difference of more than 0.1 Hz
         ' counts as non-uniform. At least two points are required.
         tRes1 = ExtIrFreq(1) - ExtIrFreq(0)
-        tRes2 = ExtIrFreq(tIrFftLen \ 2) - ExtIrFreq(tIrFftLen \ 2 - 1)
-        tRes3 = ExtIrFreq(tIrFftLen - 1) - ExtIrFreq(tIrFftLen - 2)
+        tRes2 = ExtIrFreq(tExtIrLen \ 2) - ExtIrFreq(tExtIrLen \ 2 - 1)
+        tRes3 = ExtIrFreq(tExtIrLen - 1) - ExtIrFreq(tExtIrLen - 2)
         If Abs(tRes1 - tRes2) > 0.1 Or Abs(tRes2 - tRes3) > 0.1 Or Not (t1 = NextNumPowerOfTwo(t1)) Then
             tUpdateImpulse = True
         End If
 
         If tUpdateImpulse = True Then
             'Update impulse response
-            _IrFftLen = NextNumPowerOfTwo(CInt(48000 / tRes1))
+            _IrFftLen = NextNumPowerOfTwo(CInt(FS / tRes1))
             ' The FFT length comes from the first spacing: 3 Hz gives 48000 / 3 = 16000, rounded
             ' up to 16384, and the result is never below MIN_FFT_LEN.
             If _IrFftLen < MIN_FFT_LEN Then _IrFftLen = MIN_FFT_LEN
             _IrFftLenH = _IrFftLen \ 2
-            _IrFreqRes = 48000 / _IrFftLen
+            _IrFreqRes = FS / _IrFftLen
             dReDim(_IrS, _IrFftLen)
             ' Resamples the imported magnitude and phase onto the uniform grid and returns the
             ' time response in _IrS.
@@ -2022,7 +2022,7 @@ Public Class AEQ
             _IrFftLen = t1
             ' Here N imported bins map to an FFT length of 2(N - 1); 8193 bins give 16384.
             _IrFftLenH = _IrFftLen \ 2
-            _IrFreqRes = 48000 / _IrFftLen
+            _IrFreqRes = FS / _IrFftLen
             dReDim(_IrMagndB, _IrFftLenH + 1)
             Buffer.BlockCopy(ExtIrMagndB, 0, _IrMagndB, 0, 8 * (_IrFftLenH + 1))
             dReDim(_IrMagn, _IrFftLenH + 1)
@@ -2082,33 +2082,33 @@ Public Class AEQ
     ''' </summary>
     Private Sub IrCut_Update()
         'Compute half impulse response length 
-        Dim tIrCutLedx, tIrCutReadx, t1 As Integer
+        Dim tIrCutNL, tIrCutNR, t1 As Integer
         If Params.AeqMode = AEQ_MODE_ROOM Then
             If Params.IrCutWin.AutoEnable Then
                 ' Window times are on _IrTime's axis, so the number of samples before the peak is
                 ' latency - start × FS. A peak at 480 (10 ms) and a start at 5 ms give 240.
-                tIrCutLedx = CInt(_IrLatency - Params.IrCutWin.RoomAutoStart * FS)
-                tIrCutReadx = CInt(Params.IrCutWin.RoomAutoEnd * FS - _IrLatency)
+                tIrCutNL = CInt(_IrLatency - Params.IrCutWin.RoomAutoStart * FS)
+                tIrCutNR = CInt(Params.IrCutWin.RoomAutoEnd * FS - _IrLatency)
             Else
-                tIrCutLedx = CInt(_IrLatency - Params.IrCutWin.RoomStart * FS)
-                tIrCutReadx = CInt(Params.IrCutWin.RoomEnd * FS - _IrLatency)
+                tIrCutNL = CInt(_IrLatency - Params.IrCutWin.RoomStart * FS)
+                tIrCutNR = CInt(Params.IrCutWin.RoomEnd * FS - _IrLatency)
             End If
         Else
             If Params.IrCutWin.AutoEnable Then
-                tIrCutLedx = CInt(_IrLatency - Params.IrCutWin.SpeakerAutoStart * FS)
-                tIrCutReadx = CInt(Params.IrCutWin.SpeakerAutoEnd * FS - _IrLatency)
+                tIrCutNL = CInt(_IrLatency - Params.IrCutWin.SpeakerAutoStart * FS)
+                tIrCutNR = CInt(Params.IrCutWin.SpeakerAutoEnd * FS - _IrLatency)
             Else
-                tIrCutLedx = CInt(_IrLatency - Params.IrCutWin.SpeakerStart * FS)
-                tIrCutReadx = CInt(Params.IrCutWin.SpeakerEnd * FS - _IrLatency)
+                tIrCutNL = CInt(_IrLatency - Params.IrCutWin.SpeakerStart * FS)
+                tIrCutNR = CInt(Params.IrCutWin.SpeakerEnd * FS - _IrLatency)
             End If
         End If
 
         ' These clamps keep the source indices inside _Ir, where index _IrFftLenH + _IrLatency is
         ' the peak. For example, with 16384 points, a peak at 480 and an end at 0.5 s, readx =
         ' 24000 - 480 = 23520 is clamped to 8192 - 480 - 1 = 7711.
-        If tIrCutLedx > _IrFftLenH + _IrLatency Then tIrCutLedx = _IrFftLenH + _IrLatency
-        If tIrCutReadx >= _IrFftLenH - _IrLatency Then tIrCutReadx = _IrFftLenH - _IrLatency - 1
-        _IrCutTimeLen = tIrCutLedx + tIrCutReadx + 1
+        If tIrCutNL > _IrFftLenH + _IrLatency Then tIrCutNL = _IrFftLenH + _IrLatency
+        If tIrCutNR >= _IrFftLenH - _IrLatency Then tIrCutNR = _IrFftLenH - _IrLatency - 1
+        _IrCutTimeLen = tIrCutNL + tIrCutNR + 1
 
         'Compute fft length, half fft length and allocate freq buffer
         _IrCutFftLen = NextNumPowerOfTwo(_IrCutTimeLen + IR_CUT_MIN_PAD_LEN)
@@ -2117,7 +2117,7 @@ Public Class AEQ
         ' MIN_FFT_LEN.
         If _IrCutFftLen < MIN_FFT_LEN Then _IrCutFftLen = MIN_FFT_LEN
         _IrCutFftLenH = _IrCutFftLen \ 2
-        _IrCutFreqRes = 48000 / _IrCutFftLen
+        _IrCutFreqRes = FS / _IrCutFftLen
         dReDim(_IrCutTime, _IrCutTimeLen)
         dReDim(_IrCut, _IrCutTimeLen)
 
@@ -2126,13 +2126,13 @@ Public Class AEQ
         For t1 = 0 To _IrCutTimeLen - 1
             ' _IrCutTime keeps the absolute time axis of _IrTime, so its first value is the window
             ' start.
-            _IrCutTime(t1) = (t1 + _IrLatency - tIrCutLedx) * TimeRes
-            _IrCut(t1) = _Ir(t1 + _IrFftLenH + _IrLatency - tIrCutLedx)
+            _IrCutTime(t1) = (t1 + _IrLatency - tIrCutNL) * TimeRes
+            _IrCut(t1) = _Ir(t1 + _IrFftLenH + _IrLatency - tIrCutNL)
         Next
         If Params.IrCutWin.AutoEnable Then
-            TukeyWin(_IrCut, tIrCutLedx, tIrCutReadx, Params.IrCutWin.AutoTaper * 0.01)
+            TukeyWin(_IrCut, tIrCutNL, tIrCutNR, Params.IrCutWin.AutoTaper * 0.01)
         Else
-            TukeyWin(_IrCut, tIrCutLedx, tIrCutReadx, Params.IrCutWin.Taper * 0.01)
+            TukeyWin(_IrCut, tIrCutNL, tIrCutNR, Params.IrCutWin.Taper * 0.01)
         End If
         dReDim(_IrCutdB, _IrCutTimeLen)
         LinTodB(_IrCut, _IrCutdB, _IrCutTimeLen)
@@ -2140,11 +2140,11 @@ Public Class AEQ
         ReDim _IrCutS(_IrCutFftLen - 1)
         ' The peak goes to index 0 and the pre-peak part wraps to the end, so phase is measured
         ' relative to the peak. Everything between is zero padding.
-        For t1 = 0 To tIrCutReadx
-            _IrCutS(t1) = _IrCut(t1 + tIrCutLedx)
+        For t1 = 0 To tIrCutNR
+            _IrCutS(t1) = _IrCut(t1 + tIrCutNL)
         Next
-        For t1 = 0 To tIrCutLedx - 1
-            _IrCutS(t1 + _IrCutFftLen - tIrCutLedx) = _IrCut(t1)
+        For t1 = 0 To tIrCutNL - 1
+            _IrCutS(t1 + _IrCutFftLen - tIrCutNL) = _IrCut(t1)
         Next
 
         'Compute fft
@@ -2559,9 +2559,9 @@ Public Class AEQ
             ExtFreqFastDownSample(_AeqTargetMagndB, _AeqFirTargetMagndB, _IrCutFftLen)
             ReDim _AeqFirTargetUnwrappedPhase(_IrCutFftLenH)
             If Params.AeqPhaseCorr.Enable Then
-                ' tRectFreqL takes the upper edge of the phase correction range, or the auto upper
+                ' tCorrFreqH takes the upper edge of the phase correction range, or the auto upper
                 ' edge when auto range is on.
-                Dim tRectFreqL As Double = Params.AeqPhaseCorr.CorrFreqH.Freq
+                Dim tCorrFreqH As Double = Params.AeqPhaseCorr.CorrFreqH.Freq
                 Dim tInvPhase(), tSmoothInvPhase() As Double
                 ' This is a reference to the stored smoothed phase, not a copy, so any write to
                 ' tInvPhase changes _IrCutSmoothUnwrappedPhase.
@@ -2569,10 +2569,10 @@ Public Class AEQ
                 ReDim tSmoothInvPhase(_IrCutFftLenH)
 
                 fdFastRectSmoothing(tInvPhase, tSmoothInvPhase, 0.5, True, 0, 0, FS, _IrCutFftLen)
-                If Params.AeqPhaseCorr.AutoRangeEnable Then tRectFreqL = Params.AeqPhaseCorr.AutoCorrFreqH.Freq
+                If Params.AeqPhaseCorr.AutoRangeEnable Then tCorrFreqH = Params.AeqPhaseCorr.AutoCorrFreqH.Freq
 
                 'Update phase correction curve
-                fdPhaseInv(_IrCutFreq, tInvPhase, tSmoothInvPhase, _AeqDsPhaseCorrPerc, tRectFreqL,
+                fdPhaseInv(_IrCutFreq, tInvPhase, tSmoothInvPhase, _AeqDsPhaseCorrPerc, tCorrFreqH,
                            Params.AeqFir.MaxFreq, _AeqFirTargetUnwrappedPhase, _IrCutFftLenH + 1)
             Else
 
@@ -2619,11 +2619,11 @@ Public Class AEQ
             ' the IIR call would make both stages correct the full target.
             ExtFreqFastDownSample(_AeqTargetMagndB, _AeqFirTargetMagndB, _IrCutFftLen)
             ReDim _AeqFirTargetUnwrappedPhase(_IrCutFftLenH)
-            Dim tRectFreqL As Double
+            Dim tCorrFreqH As Double
             ' With phase correction off, the FIR target phase is zero, so the FIR corrects
             ' magnitude only and the IIR phase remains in the result.
             If Params.AeqPhaseCorr.Enable Then
-                tRectFreqL = Params.AeqPhaseCorr.CorrFreqH.Freq
+                tCorrFreqH = Params.AeqPhaseCorr.CorrFreqH.Freq
                 Dim tInvPhase(), tSmoothInvPhase() As Double
                 ReDim tInvPhase(_IrCutFftLenH), tSmoothInvPhase(_IrCutFftLenH)
                 ' The FIR is asked to undo the measured smoothed phase plus the phase the IIR
@@ -2633,9 +2633,9 @@ Public Class AEQ
                     tInvPhase(t1) = _AeqIirDsUnwrappedPhase(t1) + _IrCutSmoothUnwrappedPhase(t1)
                 Next
                 fdFastRectSmoothing(tInvPhase, tSmoothInvPhase, 0.5, True, 0, 0, FS, _IrCutFftLen)
-                If Params.AeqPhaseCorr.AutoRangeEnable Then tRectFreqL = Params.AeqPhaseCorr.AutoCorrFreqH.Freq
+                If Params.AeqPhaseCorr.AutoRangeEnable Then tCorrFreqH = Params.AeqPhaseCorr.AutoCorrFreqH.Freq
 
-                fdPhaseInv(_IrCutFreq, tInvPhase, tSmoothInvPhase, _AeqDsPhaseCorrPerc, tRectFreqL,
+                fdPhaseInv(_IrCutFreq, tInvPhase, tSmoothInvPhase, _AeqDsPhaseCorrPerc, tCorrFreqH,
                            Params.AeqFir.MaxFreq, _AeqFirTargetUnwrappedPhase, _IrCutFftLenH + 1)
             Else
 
@@ -2779,7 +2779,7 @@ Public Class AEQ
                           ByRef AeqDsUnwrappedPhase() As Double, _
                           ByRef AeqUnwrappedPhase() As Double)
 
-        Dim tLatencyFlag As Integer
+        Dim tFirCutMode As Integer
         Dim tTargetMagndB(), tTargetUnwrappedPhase() As Double, tFftLenH As Integer
 
         tFftLenH = FftLen \ 2
@@ -2788,32 +2788,32 @@ Public Class AEQ
         tTargetUnwrappedPhase = AeqFirTargetUnwrappedPhase
 
         ' In manual latency mode, linear or minimum phase is used only without phase correction,
-        ' and linear phase wins if both are set. Otherwise the flag stays AEQ_FIR_CUT_USER and
+        ' and linear phase wins if both are set. Otherwise the mode stays AEQ_FIR_CUT_USER and
         ' LatencyMs applies.
-        tLatencyFlag = 0
+        tFirCutMode = AEQ_FIR_CUT_USER
         ' In auto latency mode, exactly one of the two minimise flags selects its own mode; both
         ' set or neither set give the balanced mode.
         If AeqFirParams.AutoLatencyEnable Then
-            'Set latency flag for auto latency
+            'Set cut mode for auto latency
             If AeqFirParams.MinimizeError And Not AeqFirParams.MinimizeLatency Then
-                tLatencyFlag = AEQ_FIR_CUT_AUTO_MIN_ERROR
+                tFirCutMode = AEQ_FIR_CUT_AUTO_MIN_ERROR
             ElseIf Not AeqFirParams.MinimizeError And AeqFirParams.MinimizeLatency Then
-                tLatencyFlag = AEQ_FIR_CUT_AUTO_MIN_LATENCY
+                tFirCutMode = AEQ_FIR_CUT_AUTO_MIN_LATENCY
             Else
-                tLatencyFlag = AEQ_FIR_CUT_AUTO_BALANCED
+                tFirCutMode = AEQ_FIR_CUT_AUTO_BALANCED
             End If
         Else
-            'Set latency flag for user latency and linear or minimum phase
+            'Set cut mode for user latency and linear or minimum phase
             If AeqFirParams.LinearPhase And Not Params.AeqPhaseCorr.Enable Then
-                tLatencyFlag = AEQ_FIR_CUT_LINEAR_PHASE
+                tFirCutMode = AEQ_FIR_CUT_LINEAR_PHASE
             ElseIf AeqFirParams.MinimumPhase And Not Params.AeqPhaseCorr.Enable Then
-                tLatencyFlag = AEQ_FIR_CUT_MINIMUM_PHASE
+                tFirCutMode = AEQ_FIR_CUT_MINIMUM_PHASE
             End If
         End If
 
         dReDim(AeqFirCoef, AeqFirParams.NrTaps)
         _AeqFirLatency = fdAeqFirCut(AeqFirTargetMagndB, AeqFirTargetUnwrappedPhase, AeqFirCoef, tTargetMagndB, tTargetUnwrappedPhase, _
-                                     AeqFirParams.NrTaps, tLatencyFlag, AeqFirParams.LatencyMs, FftLen)
+                                     AeqFirParams.NrTaps, tFirCutMode, AeqFirParams.LatencyMs, FftLen)
         ' Samples are converted to milliseconds at 48 kHz; 512 samples give 10.667 ms.
         _AeqFirLatencyMs = _AeqFirLatency * 1000 / FS
         ' _AeqLatency reflects the last stage to run. AeqIir_Update sets it to 0, so in the
@@ -2843,16 +2843,16 @@ Public Class AEQ
                               ByRef AeqDsUnwrappedPhase() As Double, _
                               ByRef AeqUnwrappedPhase() As Double)
 
-        Dim tIirMaxFreq(2) As Integer
+        Dim tIirMaxFreqIdx(2) As Integer
         Dim tBBound1(2), tBBound2(2) As Integer
         Dim tSineSqrTable(), tCpxExpTable() As Double
         Dim tFreqs As Integer
 
-        Dim tTargetBellFreq1, tTargetBellFreq2 As Integer
+        Dim tTargetBellFreqIdx1, tTargetBellFreqIdx2 As Integer
         Dim tBellFreq1, tBellFreq2, tBellFreq As Integer
-        Dim tBellGain, tBellGainIdx As Integer
+        Dim tBellGain, tBellQIdx As Integer
         Dim tTargetBellGainIdx1, tTargetBellGainIdx2 As Integer
-        Dim tTargetBellGainHNeg, tTargetBellGainLNeg As Integer
+        Dim tMaxGainIdx, tMinGainIdx As Integer
         Dim tTargetBellGainTable1(4), tTargetBellGainTable2(4) As Integer
         Dim tTargetBellGainQIdx1, tTargetBellGainQIdx2 As Integer
         Dim tTargetBellGainMagndB1, tTargetBellGainMagndB2 As Double
@@ -2863,8 +2863,8 @@ Public Class AEQ
         ' Gain rows are half-dB steps offset by 30: row = dB × 2 + 30. MaxFilterGaindB = 6 and
         ' MinFilterGaindB = -12 allow rows 6 to 42. The gain tables have 61 rows, so both limits
         ' must stay within -15 and +15 dB.
-        tTargetBellGainHNeg = CInt(AeqIirParams.MaxFilterGaindB * 2.0 + 30.0)
-        tTargetBellGainLNeg = CInt(AeqIirParams.MinFilterGaindB * 2.0 + 30.0)
+        tMaxGainIdx = CInt(AeqIirParams.MaxFilterGaindB * 2.0 + 30.0)
+        tMinGainIdx = CInt(AeqIirParams.MinFilterGaindB * 2.0 + 30.0)
         tSineSqrTable = GetExtFreqSineSqrTable(FftLen, AeqIirParams.Fs)
         tCpxExpTable = GetExtFreqCpxExpTable(FftLen, AeqIirParams.Fs)
 
@@ -2888,19 +2888,19 @@ Public Class AEQ
             ' search starts at the edge already found, so the edge indices never increase from
             ' band 3 to band 1. If no bin is at or below a limit, its index stays 0.
             If AeqFreq(t1) <= AeqIirMaxFreq3 Then
-                tIirMaxFreq(2) = t1
+                tIirMaxFreqIdx(2) = t1
                 Exit For
             End If
         Next
-        For t2 = tIirMaxFreq(2) To 0 Step -1
+        For t2 = tIirMaxFreqIdx(2) To 0 Step -1
             If AeqFreq(t2) <= AeqIirMaxFreq2 Then
-                tIirMaxFreq(1) = t2
+                tIirMaxFreqIdx(1) = t2
                 Exit For
             End If
         Next
-        For t3 = tIirMaxFreq(1) To 0 Step -1
+        For t3 = tIirMaxFreqIdx(1) To 0 Step -1
             If AeqFreq(t3) <= AeqIirMaxFreq1 Then
-                tIirMaxFreq(0) = t3
+                tIirMaxFreqIdx(0) = t3
                 Exit For
             End If
         Next
@@ -2914,7 +2914,7 @@ Public Class AEQ
         For t3 = 0 To 2
             For t1 = tBBound1(t3) To tBBound2(t3)
                 ' A zero return means nothing is left to cover below this band's edge.
-                If fdAeqIirFindBellFreq(AeqFreq, _AeqIirTargetMagndB, tTargetBellFreq1, tTargetBellFreq2, tIirMaxFreq(t3)) = 0 Then
+                If fdAeqIirFindBellFreq(AeqFreq, _AeqIirTargetMagndB, tTargetBellFreqIdx1, tTargetBellFreqIdx2, tIirMaxFreqIdx(t3)) = 0 Then
                     'No more Freq to be covered
                     If t3 = 2 Then
                         ' In the last band the remaining slots get fixed placeholder values, so
@@ -2942,15 +2942,15 @@ Public Class AEQ
                                        If tIdx = 0 Then
                                            ' Bell frequencies are stored as whole hertz, rounded
                                            ' from the grid value.
-                                           tBellFreq1 = CInt(AeqFreq(tTargetBellFreq1))
+                                           tBellFreq1 = CInt(AeqFreq(tTargetBellFreqIdx1))
                                            ' Fix truncates toward zero before the offset is added,
                                            ' so -7.3 dB gives Fix(-14.6) = -14, which is row 16,
                                            ' and +7.3 dB gives row 44.
-                                           tTargetBellGainIdx1 = CInt(Fix(_AeqIirTargetMagndB(tTargetBellFreq1) * 2.0) + 30.0)
-                                           If tTargetBellGainIdx1 < tTargetBellGainLNeg Then
-                                               tTargetBellGainIdx1 = tTargetBellGainLNeg
-                                           ElseIf tTargetBellGainIdx1 > tTargetBellGainHNeg Then
-                                               tTargetBellGainIdx1 = tTargetBellGainHNeg
+                                           tTargetBellGainIdx1 = CInt(Fix(_AeqIirTargetMagndB(tTargetBellFreqIdx1) * 2.0) + 30.0)
+                                           If tTargetBellGainIdx1 < tMinGainIdx Then
+                                               tTargetBellGainIdx1 = tMinGainIdx
+                                           ElseIf tTargetBellGainIdx1 > tMaxGainIdx Then
+                                               tTargetBellGainIdx1 = tMaxGainIdx
                                            End If
                                            ' Row r of _AeqIirGainTable holds its candidates from
                                            ' index 5 × r onward, and only the first
@@ -2962,7 +2962,7 @@ Public Class AEQ
                                            Parallel.For(0, _AeqIirGainTableLen(tTargetBellGainIdx1), Sub(tTargetIdx As Integer)
                                                                                                         ' Each iteration writes only its own element of the
                                                                                                         ' score and Q arrays, so no lock is needed.
-                                                                                                        tTargetBellQMagndB1(tTargetIdx) = fdAeqIirFindBellQ(tTargetBellFreq1, _AeqIirTargetMagndB, _
+                                                                                                        tTargetBellQMagndB1(tTargetIdx) = fdAeqIirFindBellQ(tTargetBellFreqIdx1, _AeqIirTargetMagndB, _
                                                                                                             tSineSqrTable, tBellFreq1, tTargetBellGainTable1(tTargetIdx), _
                                                                                                             tTargetBellQIdx1(tTargetIdx), MaxQIdx(t3), _
                                                                                                             AeqIirParams.Fs, tFreqs)
@@ -2979,12 +2979,12 @@ Public Class AEQ
                                                End If
                                            Next
                                        Else
-                                           tBellFreq2 = CInt(AeqFreq(tTargetBellFreq2))
-                                           tTargetBellGainIdx2 = CInt(Fix(_AeqIirTargetMagndB(tTargetBellFreq2) * 2.0) + 30.0)
-                                           If tTargetBellGainIdx2 < tTargetBellGainLNeg Then
-                                               tTargetBellGainIdx2 = tTargetBellGainLNeg
-                                           ElseIf tTargetBellGainIdx2 > tTargetBellGainHNeg Then
-                                               tTargetBellGainIdx2 = tTargetBellGainHNeg
+                                           tBellFreq2 = CInt(AeqFreq(tTargetBellFreqIdx2))
+                                           tTargetBellGainIdx2 = CInt(Fix(_AeqIirTargetMagndB(tTargetBellFreqIdx2) * 2.0) + 30.0)
+                                           If tTargetBellGainIdx2 < tMinGainIdx Then
+                                               tTargetBellGainIdx2 = tMinGainIdx
+                                           ElseIf tTargetBellGainIdx2 > tMaxGainIdx Then
+                                               tTargetBellGainIdx2 = tMaxGainIdx
                                            End If
                                            For t5 = 0 To _AeqIirGainTableLen(tTargetBellGainIdx2) - 1
                                                tTargetBellGainTable2(t5) = _AeqIirGainTable(5 * tTargetBellGainIdx2 + t5)
@@ -2992,7 +2992,7 @@ Public Class AEQ
 
                                            'Finding bell gain
                                            Parallel.For(0, _AeqIirGainTableLen(tTargetBellGainIdx2), Sub(tTargetIdx As Integer)
-                                                                                                        tTargetBellQMagndB2(tTargetIdx) = fdAeqIirFindBellQ(tTargetBellFreq2, _AeqIirTargetMagndB, _
+                                                                                                        tTargetBellQMagndB2(tTargetIdx) = fdAeqIirFindBellQ(tTargetBellFreqIdx2, _AeqIirTargetMagndB, _
                                                                                                             tSineSqrTable, tBellFreq2, tTargetBellGainTable2(tTargetIdx), _
                                                                                                             tTargetBellQIdx2(tTargetIdx), MaxQIdx(t3), _
                                                                                                             AeqIirParams.Fs, tFreqs)
@@ -3014,21 +3014,21 @@ Public Class AEQ
                 If tTargetBellGainMagndB1 > tTargetBellGainMagndB2 Then
                     tBellFreq = tBellFreq1
                     tBellGain = tTargetBellGainTable1(tTargetBellGainQIdx1)
-                    tBellGainIdx = tTargetBellQIdx1(tTargetBellGainQIdx1)
+                    tBellQIdx = tTargetBellQIdx1(tTargetBellGainQIdx1)
                 Else
                     tBellFreq = tBellFreq2
                     tBellGain = tTargetBellGainTable2(tTargetBellGainQIdx2)
-                    tBellGainIdx = tTargetBellQIdx2(tTargetBellGainQIdx2)
+                    tBellQIdx = tTargetBellQIdx2(tTargetBellGainQIdx2)
                 End If
 
                 'Apply bell
-                fdAeqIirApplyBell(_AeqIirTargetMagndB, tSineSqrTable, tCpxExpTable, tBellFreq, tBellGain, tBellGainIdx, _
+                fdAeqIirApplyBell(_AeqIirTargetMagndB, tSineSqrTable, tCpxExpTable, tBellFreq, tBellGain, tBellQIdx, _
                                   AeqUnwrappedPhase, AeqIirParams.Fs, tFreqs)
 
                 'Save filter
                 _AeqIirFreq(t1) = tBellFreq
                 _AeqIirGain(t1) = tBellGain
-                _AeqIirQ(t1) = tBellGainIdx
+                _AeqIirQ(t1) = tBellQIdx
             Next t1
         Next t3
 
@@ -3336,7 +3336,7 @@ Public Class AEQ
             FastUpSampleTable8k8(2 * t1 + 1) = 1
         Next
         For t1 = 1 To tConst1 - 1
-            tx = 1 / Math.Log10(CDbl(t1 + 1) / CDbl(t1))
+            tx = 1 / Math.Log10((t1 + 1) / t1)
             For t2 = 0 To 6
                 ts = Math.Log10((t1 + (t2 + 1) / 8.0) / t1) * tx
                 tw = Math.Log10((t1 + 1) / (t1 + (t2 + 1) / 8.0)) * tx
@@ -3345,7 +3345,7 @@ Public Class AEQ
             Next
         Next
         For t1 = tConst1 To tConst2 - 1
-            tx = 1 / Math.Log10(CDbl(t1 + 1) / CDbl(t1))
+            tx = 1 / Math.Log10((t1 + 1) / t1)
             For t2 = 0 To 2
                 ts = Math.Log10((t1 + (t2 + 1) / 4.0) / t1) * tx
                 tw = Math.Log10((t1 + 1) / (t1 + (t2 + 1) / 4.0)) * tx
@@ -3354,7 +3354,7 @@ Public Class AEQ
             Next
         Next
         For t1 = tConst2 To tConst3 - 1
-            tx = 1 / Math.Log10(CDbl(t1 + 1) / CDbl(t1))
+            tx = 1 / Math.Log10((t1 + 1) / t1)
             ts = Math.Log10((t1 + 1 / 2.0) / t1) * tx
             tw = Math.Log10((t1 + 1) / (t1 + 1 / 2.0)) * tx
             FastUpSampleTable8k2(2 * (t1 - tConst2)) = ts
@@ -3372,7 +3372,7 @@ Public Class AEQ
             FastUpSampleTable16k4(2 * t1 + 1) = 1
         Next
         For t1 = 1 To tConst1 - 1
-            tx = 1 / Math.Log10(CDbl(t1 + 1) / CDbl(t1))
+            tx = 1 / Math.Log10((t1 + 1) / t1)
             For t2 = 0 To 2
                 ts = Math.Log10((t1 + (t2 + 1) / 4.0) / t1) * tx
                 tw = Math.Log10((t1 + 1) / (t1 + (t2 + 1) / 4.0)) * tx
@@ -3381,7 +3381,7 @@ Public Class AEQ
             Next
         Next
         For t1 = tConst1 To tConst2 - 1
-            tx = 1 / Math.Log10(CDbl(t1 + 1) / CDbl(t1))
+            tx = 1 / Math.Log10((t1 + 1) / t1)
             ts = Math.Log10((t1 + 1 / 2.0) / t1) * tx
             tw = Math.Log10((t1 + 1) / (t1 + 1 / 2.0)) * tx
             FastUpSampleTable16k2(2 * (t1 - tConst1)) = ts
@@ -3395,7 +3395,7 @@ Public Class AEQ
         FastUpSampleTable32k2(0) = 0
         FastUpSampleTable32k2(1) = 1
         For t1 = 1 To tConst1 - 1
-            tx = 1 / Math.Log10(CDbl(t1 + 1) / CDbl(t1))
+            tx = 1 / Math.Log10((t1 + 1) / t1)
             ts = Math.Log10((t1 + 1 / 2.0) / t1) * tx
             tw = Math.Log10((t1 + 1) / (t1 + 1 / 2.0)) * tx
             FastUpSampleTable32k2(2 * t1) = ts
@@ -3422,7 +3422,7 @@ Public Class AEQ
             Case 1024 * 64 : Return FreqBuf64k
             Case Else
                 ReDim tFreq(FftLen \ 2)
-                tFreqRes = 48000 / FftLen
+                tFreqRes = FS / FftLen
                 For t1 = 0 To FftLen \ 2
                     tFreq(t1) = t1 * tFreqRes
                 Next
@@ -3443,7 +3443,7 @@ Public Class AEQ
             Case 1024 * 64 : Return FreqLogBuf64k
             Case Else
                 ReDim tFreq(FftLen \ 2)
-                tFreqRes = 48000 / FftLen
+                tFreqRes = FS / FftLen
                 For t1 = 0 To FftLen \ 2
                     tFreq(t1) = t1 * tFreqRes
                 Next
@@ -3466,7 +3466,7 @@ Public Class AEQ
             Case 1024 * 64 : Return FreqBuf64k
             Case Else
                 ReDim tFreq(FftLen \ 2)
-                tFreqRes = 48000 / FftLen
+                tFreqRes = FS / FftLen
                 For t1 = 0 To FftLen \ 2
                     tFreq(t1) = t1 * tFreqRes
                 Next
@@ -3495,7 +3495,7 @@ Public Class AEQ
 
         'Compute freq buffer
         ReDim tFreq(FftLen \ 2)
-        tFreqRes = 48000 / FftLen
+        tFreqRes = FS / FftLen
         For t1 = 0 To FftLen \ 2
             tFreq(t1) = t1 * tFreqRes
         Next
@@ -3506,7 +3506,7 @@ Public Class AEQ
 
 
     Private Function GetExtFreqSineSqrTable(ByVal FftLen As Integer, ByVal Fs As Integer) As Double()
-        Dim tFreq() As Double, tFreqRes, tSine As Double
+        Dim tTable() As Double, tFreqRes, tSine As Double
         Dim t1, t2 As Integer
 
         Select Case FftLen
@@ -3519,28 +3519,28 @@ Public Class AEQ
                 If Fs = 48000 Then Return ExtFreqSineSqrTable32k48 Else Return ExtFreqSineSqrTable32k96
         End Select
 
-        'Compute Freq Buffer
-        ReDim tFreq(FftLen \ 2)
+        'Compute the table
+        ReDim tTable(FftLen \ 2)
         tFreqRes = 48000 / FftLen
         If Fs = 48000 Then
             'Compute sine curve for 48000 Fs
             For t1 = 0 To FftLen \ 2
                 tSine = Math.Sin(KF48 * t1 * tFreqRes)
-                tFreq(t1) = tSine * tSine
+                tTable(t1) = tSine * tSine
             Next
         Else
             'Compute sine curve for 96000 Fs
             For t2 = 0 To FftLen \ 2
                 tSine = Math.Sin(KF96 * t2 * tFreqRes)
-                tFreq(t2) = tSine * tSine
+                tTable(t2) = tSine * tSine
             Next
         End If
-        Return tFreq
+        Return tTable
     End Function
 
 
     Private Function GetExtFreqCpxExpTable(ByVal FftLen As Integer, ByVal Fs As Integer) As Double()
-        Dim tFreq() As Double, tFreqRes As Double
+        Dim tTable() As Double, tFreqRes As Double
         Dim t1, t2 As Integer
 
         Select Case FftLen
@@ -3552,28 +3552,28 @@ Public Class AEQ
                 If Fs = 48000 Then Return ExtFreqCpxExpTable32k48 Else Return ExtFreqCpxExpTable32k96
         End Select
 
-        'Compute Freq Buffer
-        ReDim tFreq(2 * FftLen + 3)
+        'Compute the table
+        ReDim tTable(2 * FftLen + 3)
         ' Uncached sizes get a uniform-grid table in the same four-value layout.
         tFreqRes = 48000 / FftLen
         If Fs = 48000 Then
             'Compute cpx exp table for 48000 Fs
             For t1 = 0 To FftLen \ 2
-                tFreq(4 * t1) = Math.Cos(2 * Math.PI / 48000 * t1 * tFreqRes)
-                tFreq(4 * t1 + 1) = Math.Cos(2 * Math.PI / 24000 * t1 * tFreqRes)
-                tFreq(4 * t1 + 2) = Math.Sin(2 * Math.PI / 48000 * t1 * tFreqRes)
-                tFreq(4 * t1 + 3) = Math.Sin(2 * Math.PI / 24000 * t1 * tFreqRes)
+                tTable(4 * t1) = Math.Cos(2 * Math.PI / 48000 * t1 * tFreqRes)
+                tTable(4 * t1 + 1) = Math.Cos(2 * Math.PI / 24000 * t1 * tFreqRes)
+                tTable(4 * t1 + 2) = Math.Sin(2 * Math.PI / 48000 * t1 * tFreqRes)
+                tTable(4 * t1 + 3) = Math.Sin(2 * Math.PI / 24000 * t1 * tFreqRes)
             Next
         Else
             'Compute cpx exp table for 96000 Fs
             For t2 = 0 To FftLen \ 2
-                tFreq(4 * t2) = Math.Cos(2 * Math.PI / 96000 * t2 * tFreqRes)
-                tFreq(4 * t2 + 1) = Math.Cos(2 * Math.PI / 48000 * t2 * tFreqRes)
-                tFreq(4 * t2 + 2) = Math.Sin(2 * Math.PI / 96000 * t2 * tFreqRes)
-                tFreq(4 * t2 + 3) = Math.Sin(2 * Math.PI / 48000 * t2 * tFreqRes)
+                tTable(4 * t2) = Math.Cos(2 * Math.PI / 96000 * t2 * tFreqRes)
+                tTable(4 * t2 + 1) = Math.Cos(2 * Math.PI / 48000 * t2 * tFreqRes)
+                tTable(4 * t2 + 2) = Math.Sin(2 * Math.PI / 96000 * t2 * tFreqRes)
+                tTable(4 * t2 + 3) = Math.Sin(2 * Math.PI / 48000 * t2 * tFreqRes)
             Next
         End If
-        Return tFreq
+        Return tTable
     End Function
 
 
@@ -3586,12 +3586,12 @@ Public Class AEQ
         Dim t1, tIndex1, tIndex2, tIndex3 As Integer
         Dim tFreqRes, tx, ty, tw, ts As Double
 
-        tFreqRes = 48000 / FftLen
+        tFreqRes = FS / FftLen
         ' Band sizes in bins. For the 8192 FFT the edges at 34, 136 and 546 give counts of 34, 102
         ' and 410.
-        tIndex1 = CInt(Fix(1.0 * EXT_CFREQ1 / tFreqRes))
-        tIndex2 = CInt(Fix(1.0 * EXT_CFREQ2 / tFreqRes) - tIndex1)
-        tIndex3 = CInt(Fix(1.0 * EXT_CFREQ3 / tFreqRes) - tIndex2 - tIndex1)
+        tIndex1 = CInt(Fix(EXT_CFREQ1 / tFreqRes))
+        tIndex2 = CInt(Fix(EXT_CFREQ2 / tFreqRes) - tIndex1)
+        tIndex3 = CInt(Fix(EXT_CFREQ3 / tFreqRes) - tIndex2 - tIndex1)
 
         Select Case FftLen
             Case MIN_FFT_LEN
@@ -3704,7 +3704,7 @@ Public Class AEQ
         Dim t1, tIndex1, tIndex2, tIndex3 As Integer
         Dim tFreqRes As Double
 
-        tFreqRes = 48000 / FftLen
+        tFreqRes = FS / FftLen
         tIndex1 = CInt(Fix(EXT_CFREQ1 / tFreqRes))
         tIndex2 = CInt(Fix(EXT_CFREQ2 / tFreqRes) - tIndex1)
         tIndex3 = CInt(Fix(EXT_CFREQ3 / tFreqRes) - tIndex2 - tIndex1)
